@@ -15,5 +15,7 @@ namespace LorvaNor
         Permission,
         
         SalesChannel,
+        
+        None,
     }
 }
