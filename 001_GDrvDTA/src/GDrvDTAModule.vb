@@ -93,7 +93,7 @@ Public Class GGDrvDTA
       If Not Request.IsDuplicate Then   'Appel du service seulement si ce n'est pas une duplicate
         Dim OrderInformations() As OrderInformation = GetOrderInfos(TmpTicket).ToArray()
 
-        Dim bookResultInformations() As BookResultInformation
+        Dim bookResultInformations() As OrderConfirmation
         bookResultInformations = ContractorService.BookOrders(OrderInformations)
 
         ' Check of all the OrderItem and TicketItem are OK

@@ -222,7 +222,7 @@ Public Class frmConfigureAndTest
         ' ones.
         status = GetData()
         If status = True Then
-            status = (driver.GetStatus = GDevice.GDeclaration.ERequestStatus.Executed)
+            status = (driver.GetStatus = GDevice.GDeclaration.ERequestStatus.ESuccess)
         End If
         Cursor = Cursors.Default
 

@@ -14,7 +14,7 @@ Public Class GGHandShake
         Dim bRet As Boolean
         bRet = GB.Init(True)
 
-        Dim iniConfig As New GConfig
+        Dim iniConfig As New GBasic.GConfig
         ' The settings file lies under GB.GLocalPath, in LocalIni.
         iniConfig.Init(IO.Path.Combine(GB.GLocalPath, "LocalIni\GHandshake.ini"))
         iniConfig.ReadLong("Param", "SocketSendTimeOut", 2000, GGlobal.SocketSendTimeOut)

@@ -257,9 +257,9 @@ Public Class GInquiry
 
         Ok = Inquiry.AddAttribute(AttributeNode)
 
-        ' The option is left out when it is Off. ConvertFromXMLNode reads it back with CInt, so it
+        ' The option is left out when it is All (0). ConvertFromXMLNode reads it back with CInt, so it
         ' travels as its number.
-        If Ok AndAlso OOption <> GGlobal.EACHS2InquiryOption.Off Then
+        If Ok AndAlso OOption <> GGlobal.EACHS2InquiryOption.EACHS2IOAll Then
             AttributeNode = New GBasic.GBXMLNode
             AttributeNode.Name = AttrNameOption
             AttributeNode.Value = OOption
@@ -425,7 +425,7 @@ Public Class GInquiry
 
         'From
         If Ok Then
-            AttributeNode = XMLInquiry.GetChildFromName(AttrNameFrom)
+            AttributeNode = XMLInquiry.GetAttribute(AttrNameFrom)
 
             If AttributeNode IsNot Nothing Then
                 Ok = From.ConvertFromISO8601DateTime(AttributeNode.Value)
@@ -435,7 +435,7 @@ Public Class GInquiry
 
         'To
         If Ok Then
-            AttributeNode = XMLInquiry.GetChildFromName(AttrNameTo)
+            AttributeNode = XMLInquiry.GetAttribute(AttrNameTo)
 
             If AttributeNode IsNot Nothing Then
                 Ok = TTo.ConvertFromISO8601DateTime(AttributeNode.Value)

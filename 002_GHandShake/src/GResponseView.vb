@@ -48,12 +48,12 @@ Public Class GResponseView
         End Set
     End Property
 
-    Private mvarError As GError
-    Public Property GBError() As GError
+    Private mvarError As GBasic.GError
+    Public Property GBError() As GBasic.GError
         Get
             GBError = mvarError
         End Get
-        Set(ByVal Value As GError)
+        Set(ByVal Value As GBasic.GError)
             mvarError = Value
         End Set
     End Property

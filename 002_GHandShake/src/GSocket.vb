@@ -64,7 +64,7 @@ Public Class GSocket
     ''' strReceive is set only on success and is decoded as UTF-16, matching how the request is
     ''' encoded. On failure it keeps its old value and GBErr holds the reason.
     ''' </summary>
-    Public Function SendAndReceive(ByVal ServerName As String, ByVal ServerPort As Integer, ByVal strSend As String, ByRef strReceive As String, ByRef GBErr As GError, ByVal receiveTimeout As Integer) As Boolean
+    Public Function SendAndReceive(ByVal ServerName As String, ByVal ServerPort As Integer, ByVal strSend As String, ByRef strReceive As String, ByRef GBErr As GBasic.GError, ByVal receiveTimeout As Integer) As Boolean
         Dim tSend() As Byte = PrepareSend(False, strSend)
         Dim tAnswer() As Byte = Nothing
         SendAndReceive = SendAndReceive_(ServerName, ServerPort, tSend, tAnswer, GBErr, receiveTimeout)
@@ -77,7 +77,7 @@ Public Class GSocket
     ''' True only if the server answers with a frame carrying the magic word; the answer payload is
     ''' discarded.
     ''' </summary>
-    Public Function IsAlive(ByVal ServerName As String, ByVal ServerPort As Integer, ByRef GBErr As GError, ByVal receiveTimeout As Integer) As Boolean
+    Public Function IsAlive(ByVal ServerName As String, ByVal ServerPort As Integer, ByRef GBErr As GBasic.GError, ByVal receiveTimeout As Integer) As Boolean
         Dim tSend() As Byte = PrepareSend(True, Nothing)
         Dim tAnswer() As Byte = Nothing
         IsAlive = SendAndReceive_(ServerName, ServerPort, tSend, tAnswer, GBErr, receiveTimeout)
@@ -88,7 +88,7 @@ Public Class GSocket
     ''' reads exactly the declared payload length. Every failure path sets GBErr, closes the client
     ''' and returns False.
     ''' </summary>
-    Private Function SendAndReceive_(ByVal ServerName As String, ByVal ServerPort As Integer, ByVal tSend() As Byte, ByRef tAnswer() As Byte, ByRef GBErr As GError, ByVal receiveTimeout As Integer) As Boolean
+    Private Function SendAndReceive_(ByVal ServerName As String, ByVal ServerPort As Integer, ByVal tSend() As Byte, ByRef tAnswer() As Byte, ByRef GBErr As GBasic.GError, ByVal receiveTimeout As Integer) As Boolean
         Dim tcpClient As New System.Net.Sockets.TcpClient()
         Dim netstream As System.Net.Sockets.NetworkStream
         Dim tAnswerHeader() As Byte
@@ -235,7 +235,7 @@ Exit_error:
             End If
         End If
 
-        Dim err As New GError()
+        Dim err As New GBasic.GError()
         err.InitWithString(msg, GDeclaration.EErrorLevel.Major, Me.GetType.Name, MethodName, info, details, errorCode, "")
         Return err
     End Function

@@ -1,9 +1,7 @@
-using GKD;
 using GDta;
 using GDevice;
 using GWSDTAService;
 using LorvaNor;
-using GDTASaleAPI;
 using GBasic;
 using System.Runtime.Remoting.Messaging;
 

@@ -1,7 +1,7 @@
 // Stand-in for the framework's GBasic.GBString: a string value wrapper.
 namespace GBasic
 {
-    public class GBString
+    public partial class GBString
     {
         public GBString() { Value = ""; }
         public GBString(string value) { Value = value ?? ""; }
