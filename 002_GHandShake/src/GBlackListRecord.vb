@@ -1,7 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports GDevice
 Imports GBasic
 
 ''' <summary>
@@ -38,12 +37,6 @@ Public Class GBlackListRecord
         Return $"{EACHS2ActionToString(mvarAction)} BlacklistRecord {mvarUTID} [{String.Join(",", pl)}]"
     End Function
 
-    ReadOnly Property Permissions As GPermission()
-        Get
-            Return mcolPermissions.ToArray()
-        End Get
-    End Property
-
     Public Property Action() As EACHS2Action
         Get
             Action = mvarAction
@@ -74,11 +67,6 @@ Public Class GBlackListRecord
     Public Sub SetCodingAndUTID(ByVal coding As EACHS2Coding, ByVal UTID As String)
         mvarCoding = coding
         mvarUTID = UTID
-    End Sub
-
-    Public Sub SetCodingAndUTID(ByVal chipId As GDeclaration.EChipType, ByVal serialNumber As String)
-        mvarCoding = MakeCoding(chipId)
-        mvarUTID = MakeUTID(chipId, serialNumber)
     End Sub
 
     Public Sub SetCodingAndUTID(ByVal serialNumberFull As String)

@@ -423,6 +423,14 @@ Public Class GInquiry
 
         End If
 
+        'Permission status, written as its enum name
+        If Ok Then
+            AttributeNode = XMLInquiry.GetAttribute(AttrNamePermissionStatus)
+
+            If AttributeNode IsNot Nothing Then [Enum].TryParse(AttributeNode.Value, mvarPermissionStatus)
+
+        End If
+
         'From
         If Ok Then
             AttributeNode = XMLInquiry.GetAttribute(AttrNameFrom)

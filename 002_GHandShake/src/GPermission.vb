@@ -466,6 +466,8 @@ Public Class GPermission
             If Not attrBlocked Is Nothing AndAlso String.Compare(attrBlocked.Value, "Yes", True) = 0 Then
                 Me.mvarIsBlocked = True
             End If
+            Dim attrMultiDC As GBXMLNode = XMLPermission.GetAttribute("MultiDC")
+            If Not attrMultiDC Is Nothing AndAlso attrMultiDC.Value = "true" Then MultiDC = True
         End If
 
         If bOK Then

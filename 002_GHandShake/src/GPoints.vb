@@ -81,4 +81,8 @@ Public Class GPoints
         mvarPurchased = -1
         mvarUsed = -1
     End Sub
+
+    Public Sub New()
+        Class_Initialize_Renamed()
+    End Sub
 End Class

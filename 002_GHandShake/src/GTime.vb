@@ -87,4 +87,8 @@ Public Class GTime
         mvarPurchased = -1
         mvarUsed = -1
     End Sub
+
+    Public Sub New()
+        Class_Initialize_Renamed()
+    End Sub
 End Class

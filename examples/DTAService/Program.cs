@@ -187,11 +187,10 @@ namespace DTAService
             foreach (TicketItem ticketItem in db.OrderItems.OfType<TicketOrderItem>().SelectMany(o => o.TicketItems))
             {
                 ErrorInformation confirmation = ticketItem.Confirmation;
-                Console.WriteLine("  {0}: {1}{2}{3}{4}", ticketItem.Id,
+                Console.WriteLine("  {0}: {1}{2}{3}", ticketItem.Id,
                     confirmation == null ? "not confirmed" : confirmation.SuccessfulFlag ? "ok" : "rejected: " + confirmation.ErrorMessage,
                     string.IsNullOrEmpty(ticketItem.ACReservationNumber) ? "" : ", reservation " + ticketItem.ACReservationNumber,
-                    string.IsNullOrEmpty(ticketItem.ACPermissionSerialNumber) ? "" : ", access-control permission " + ticketItem.ACPermissionSerialNumber,
-                    ticketItem.IsCanceled ? ", cancelled" : "");
+                    string.IsNullOrEmpty(ticketItem.ACPermissionSerialNumber) ? "" : ", access-control permission " + ticketItem.ACPermissionSerialNumber);
             }
             return failures;
         }

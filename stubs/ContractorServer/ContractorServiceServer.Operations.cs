@@ -26,6 +26,9 @@ namespace ContractorServer
         /// <summary>Raised after each order of a BookOrders call, booked or refused, with what was sent and what was answered.</summary>
         public event Action<OrderInformation, OrderConfirmation> Booked;
 
+        /// <summary>Raised for each ticket item that a CancelTicketItems call cancels: its ticket order item id and ticket item id.</summary>
+        public event Action<string, string> Cancelled;
+
         private static ErrorInformation Success()
         {
             return new ErrorInformation { SuccessfulFlag = true, ErrorMessage = string.Empty };
@@ -174,6 +177,7 @@ namespace ContractorServer
                     else
                     {
                         ticket.Status = PermissionStatusEnum.Canceled;
+                        Cancelled?.Invoke(identifier.TicketOrderItemID, ticket.TicketItemId);
                     }
                 }
             }

@@ -1,7 +1,8 @@
-// Stand-in for the DTA database's record of what the till books: with --till-data FILE (the till's data file,
-// stubs/Framework/GData/TillData.cs), each ticket order item that the server books is written there, with its
-// booked ticket items and their reservation numbers, where GDta.GDTAPersist.AbstractOrderItem.Retrieve finds it:
-//   [OrderItem <id>]   OrderId, TicketItems = ids, Reservation.<id>, IsCanceled.<id> = 0
+// Stand-in for the DTA database's record of what the till books and cancels: with --till-data FILE (the till's data
+// file, stubs/Framework/GData/TillData.cs), each ticket order item that the server books is written there, with its
+// booked ticket items and their reservation numbers, where GDta.GDTAPersist.AbstractOrderItem.Retrieve finds it, and
+// each of those ticket items that the server cancels is marked cancelled:
+//   [OrderItem <id>]   OrderId, TicketItems = ids, Reservation.<id>, IsCanceled.<id> = 0 (1 once cancelled)
 using System.Collections.Generic;
 using System.Linq;
 using LorvaNor;
@@ -22,6 +23,15 @@ namespace ContractorServer
         public static void Attach(ContractorServiceServer server, string tillDataFile)
         {
             server.Booked += (information, confirmation) => Record(tillDataFile, information, confirmation);
+            server.Cancelled += (orderItemId, ticketItemId) => MarkCancelled(tillDataFile, orderItemId, ticketItemId);
+        }
+
+        private static void MarkCancelled(string tillDataFile, string orderItemId, string ticketItemId)
+        {
+            var data = new GBasic.GConfig();
+            string reservation = "";
+            if (data.Init(tillDataFile) && data.ReadString("OrderItem " + orderItemId, "Reservation." + ticketItemId, "", ref reservation, false))
+                data.WriteSection("OrderItem " + orderItemId, 1, new[] { "IsCanceled." + ticketItemId }, new[] { "1" });
         }
 
         private static void Record(string tillDataFile, OrderInformation information, OrderConfirmation confirmation)

@@ -139,6 +139,30 @@ namespace CsTests
         }
 
         [Fact]
+        public void BookingSendsTheDataCarrierAndMovesOnlyTheContractorsBinaryAttributes()
+        {
+            using (var s = new Stage370())
+            {
+                var item = Stage370.Item("1", "NORTH", Serial);
+                var ticketItem = item.TicketItems[0];
+                ticketItem.IsBookingWithoutIdentification = false;
+                ticketItem.Identification = new GDta.GDTAPersist.DataCarrierDescriptor { ChipId = 12, SerialNumber = 3456, LuhnNumber = 7 };
+                var other = new GDta.GDTAPersist.BinaryAttribute { Key = "photo", AttributeTypeId = "Photo", Value = new byte[] { 1 } };
+                ticketItem.Attributes.Add(other);
+                ticketItem.Attributes.Add(new GDta.GDTAPersist.BinaryAttribute { Key = "comp", AttributeTypeId = "AxessComp_Binary_Type", Value = new byte[] { 2, 3 }, MimeType = "application/octet-stream" });
+                s.Book(item);
+
+                var sent = s.Booked.Single().Order.EnumerateTickets().Single();
+                var carrier = Assert.IsType<LorvaNor.DataCarrierDescriptor>(Assert.Single(sent.Identifications));
+                Assert.Equal(new object[] { 12, 3456, (short)7 }, new object[] { carrier.ChipId, carrier.SerialNumber, carrier.LuhnNumber });
+                var attribute = Assert.Single(sent.Attributes);
+                Assert.Equal(new object[] { "comp", "application/octet-stream" }, new object[] { attribute.Key, attribute.Value.Mimetype });
+                Assert.Equal(new byte[] { 2, 3 }, attribute.Value.Value);
+                Assert.Same(other, Assert.Single(ticketItem.Attributes));
+            }
+        }
+
+        [Fact]
         public void WebPartnerWhoseCashDeskDoesNotMatchThePermissionIsRejectedUnderGroupPublishing()
         {
             using (var s = new Stage370(EPartnerType.Web, "07"))

@@ -41,7 +41,5 @@ namespace GBasic
             Value = parsed;
             return true;
         }
-
-        public override string ToString() { return ConvertToISO8601DateTime(); }
     }
 }

@@ -16,7 +16,5 @@ namespace GBasic
             first = Value.Substring(0, at);
             second = Value.Substring(at + separator.Length);
         }
-
-        public override string ToString() { return Value; }
     }
 }

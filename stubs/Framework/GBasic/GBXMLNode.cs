@@ -106,8 +106,6 @@ namespace GBasic
             return ConvertFromXMLString(text);
         }
 
-        public override string ToString() { return ConvertToXMLString(); }
-
         private XmlElement ToXml(XmlDocument doc)
         {
             XmlElement element = doc.CreateElement(Name);

@@ -27,7 +27,6 @@ namespace GData
             string[] v = TillData.Read(TillData.Section("Company", code.Value), "Label");
             if (v == null) return false;
             company.Code.Value = code.Value;
-            company.Label.Value = v[0];
             return true;
         }
 
@@ -49,7 +48,6 @@ namespace GData
     public partial class GCompany
     {
         public GBString Code { get; } = new GBString();
-        public GBString Label { get; } = new GBString();
     }
 
     public static partial class GMoreInfo
@@ -86,8 +84,6 @@ namespace GData
 
     public partial class GContractCustomer
     {
-        public GBString CompanyCode { get; } = new GBString();
-        public GBString Code { get; } = new GBString();
     }
 
     public static partial class GDataProxy
@@ -106,10 +102,7 @@ namespace GData
         public static GContractCustomer GetContractCustomer(GBString companyCode, GBString code)
         {
             if (TillData.Read(TillData.Section("ContractCustomer", companyCode.Value, code.Value), "Label") == null) return null;
-            var cc = new GContractCustomer();
-            cc.CompanyCode.Value = companyCode.Value;
-            cc.Code.Value = code.Value;
-            return cc;
+            return new GContractCustomer();
         }
     }
 }

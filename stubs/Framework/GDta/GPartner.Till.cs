@@ -37,14 +37,11 @@ namespace GDta
             return contracts;
         }
 
-        /// <summary>The order item with that id and its order (as AbstractOrderItem.Retrieve finds it).</summary>
+        /// <summary>The order item with that id, if the data holds it (as AbstractOrderItem.Retrieve finds it).</summary>
         public bool GetOrderItemData(GBString orderItemId, GOrder order, ref GOrderItem orderItem)
         {
-            string[] v = TillData.Read(TillData.Section("OrderItem", orderItemId.Value), "OrderId");
-            if (v == null) return false;
-            order.Id.Value = v[0];
+            if (TillData.Read(TillData.Section("OrderItem", orderItemId.Value), "OrderId") == null) return false;
             orderItem = new GOrderItem();
-            orderItem.Id.Value = orderItemId.Value;
             return true;
         }
     }

@@ -10,7 +10,6 @@ namespace GDta
     public partial class GPartnerContract
     {
         public GBString Partner_CompanyCode { get; } = new GBString();
-        public GBString Partner_Code { get; } = new GBString();
         public GBString Contract_CompanyCode { get; } = new GBString();
         public GBString Contract_Code { get; } = new GBString();
         public GBString ClientID { get; } = new GBString();
@@ -24,7 +23,6 @@ namespace GDta
                 contractCompanyCode.Value, contractCode.Value), "Login", "Password", "ClientID", "DepotAllowed");
             if (v == null) return false;
             Partner_CompanyCode.Value = partnerCompanyCode.Value;
-            Partner_Code.Value = partnerCode.Value;
             Contract_CompanyCode.Value = contractCompanyCode.Value;
             Contract_Code.Value = contractCode.Value;
             Login.Value = v[0];

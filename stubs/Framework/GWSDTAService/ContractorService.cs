@@ -4,7 +4,6 @@
 // local ticket items.
 using System;
 using System.Collections.Generic;
-using System.Linq;
 using GDta.GDTAPersist;
 using LorvaNor;
 using TicketItem = GDta.GDTAPersist.TicketItem;
@@ -42,15 +41,9 @@ namespace GWSDTAService
             }
         }
 
-        /// <summary>Cancels the order item; its ticket items without an error are marked cancelled.</summary>
         public CancelationError[] CancelTicketOrderItem(string requestId, TicketOrderItem ticketOrderItem)
         {
-            CancelationError[] errors = CancelTicketOrderItem_Implementation(requestId, ticketOrderItem);
-            foreach (TicketItem ticketItem in ticketOrderItem.TicketItems)
-            {
-                ticketItem.IsCanceled |= errors == null || errors.All(e => e.TicketItemId != ticketItem.Id);
-            }
-            return errors;
+            return CancelTicketOrderItem_Implementation(requestId, ticketOrderItem);
         }
 
         public AccessLocationItem[] CheckOnlineStatus(string requestId)

@@ -14,6 +14,9 @@ Public Class GDrvDTAJobsTests
     Assert.Equal(Server.Url, driver.DriverParam.ContractorServiceURL.Value)
     Assert.Equal("HOTEL", driver.DriverParam.Partner_Code.Value)
     Assert.Equal("CARD", driver.DriverParam.DataCarrierInfoCode.Value)
+    ' The season's copy is made once: a later Init keeps it as the driver left it.
+    driver.DeleteConfig()
+    Assert.Equal("", NewDriver().DriverParam.Partner_Code.Value)
   End Sub
 
   <Fact>
@@ -46,7 +49,7 @@ Public Class GDrvDTAJobsTests
   End Sub
 
   <Fact>
-  Public Sub Job5_TheDialogShowsTheSavedChoicesListsWhatTheDataHoldsAndSavesWithOK()
+  Public Sub Job5_TheDialogShowsTheSavedChoicesListsWhatTheDataHoldsGetsStatusAndSavesWithOK()
     Dim seen As New List(Of String)
     Configure(NewDriver(), True,
       Sub(form)
@@ -54,10 +57,11 @@ Public Class GDrvDTAJobsTests
           Dim combo = CType(form.Controls(name), GXComboBox.GComboBox)
           seen.Add(name & " " & combo.Items.Count & " " & combo.GetSelectedSuffix() & "/" & combo.GetSelectedCode())
         Next
+        seen.Add(MessageOf(CType(form.Controls("cmdGetStatus"), Button)))
         CType(form.Controls("cmbMICard"), GXComboBox.GComboBox).SelectItemByCodeAndSuffix("OITID", "1")
         CType(form.Controls("cmdOK"), Button).PerformClick()
       End Sub)
-    Assert.Equal({"cmbPartner 1 1/HOTEL", "cmbContract 1 1/WINTER", "cmbMICard 2 1/CARD"}, seen)
+    Assert.Equal({"cmbPartner 1 1/HOTEL", "cmbContract 1 1/WINTER", "cmbMICard 2 1/CARD", "The contractor service answers."}, seen)
     Assert.Equal("OITID", ReadIni(SeasonIni, "Printer7", "DataCarrierInfoCode"))
   End Sub
 

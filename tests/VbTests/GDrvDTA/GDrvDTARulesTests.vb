@@ -17,6 +17,13 @@ Public Class GDrvDTARulesTests
     Assert.Equal("Invalid driver parameters", GBasic.GBGlobal.GB.Error.Message)
   End Sub
 
+  <Fact>
+  Public Sub InitFailsWithAnErrorWhenTheMessageFileIsMissing()
+    File.Delete(Path.Combine(Folder, "GDrvDTA.msg"))
+    Assert.False(New GDrvDTA.GGDrvDTA(New GDevice.GPrinter With {.Param = "URL,1," & Server.Url}).Init(False, ""))
+    Assert.EndsWith(" GDrvDTA", GBasic.GBGlobal.GB.Error.Message)
+  End Sub
+
   <Theory>
   <InlineData(Nothing, ERequestStatus.EWrongTicketCode)>
   <InlineData("12-50001234-5", ERequestStatus.EDataCarrierInvalid)>
@@ -60,14 +67,11 @@ Public Class GDrvDTARulesTests
   End Sub
 
   <Fact>
-  Public Sub ATicketItemCancelledInTheDataIsNotSentAgain()
+  Public Sub ASecondCancelFindsTheTicketItemCancelledInTheData()
     Dim driver = ReadyDriver()
     Dim sold = Sale()
     driver.Edit(sold, "")
-    Dim section = "OrderItem " & sold.RTicketsCodes(0).OrderItemId
-    Dim data As New GBasic.GConfig
-    data.Init(DataFile)
-    data.WriteSection(section, 1, {"IsCanceled." & ReadIni(DataFile, section, "TicketItems")}, {"1"})
+    Assert.Equal(ERequestStatus.ESuccess, driver.Cancel(Cancellation(sold.RTicketsCodes(0).OrderItemId)))
     Assert.Equal(ERequestStatus.ETicketAlreadyCanceled, driver.Cancel(Cancellation(sold.RTicketsCodes(0).OrderItemId)))
   End Sub
 
@@ -76,10 +80,14 @@ Public Class GDrvDTARulesTests
     Dim driver = ReadyDriver()
     Dim sold = Sale()
     driver.Edit(sold, "")
-    driver.Cancel(Cancellation(sold.RTicketsCodes(0).OrderItemId))
-    Dim again = Cancellation(sold.RTicketsCodes(0).OrderItemId)
-    Assert.Equal(ERequestStatus.EStatusInError, driver.Cancel(again))
-    Assert.EndsWith("is already cancelled.", again.StatusText)
+    Server.Stop()
+    ' The restarted stand-in no longer knows the booking that the till's data still holds.
+    Using restarted As New ContractorServer.ContractorServiceServer(Server.Port, "till", "secret")
+      restarted.Start()
+      Dim request = Cancellation(sold.RTicketsCodes(0).OrderItemId)
+      Assert.Equal(ERequestStatus.EStatusInError, driver.Cancel(request))
+      Assert.EndsWith("is unknown.", request.StatusText)
+    End Using
   End Sub
 
   <Theory>
@@ -97,16 +105,18 @@ Public Class GDrvDTARulesTests
   End Sub
 
   <Fact>
-  Public Sub WithoutAllowConfigTheDialogShowsTheChoicesButCannotChangeThem()
-    Dim enabled As New List(Of Boolean)
+  Public Sub WithoutAllowConfigTheDialogShowsTheChoicesButCannotChangeThemAndCancelCloses()
+    Dim seen As New List(Of Object)
     Configure(NewDriver(), False,
       Sub(form)
         For Each name In {"cmbPartner", "cmbContract", "cmbMICard", "cmdOK", "cmdGetStatus"}
-          enabled.Add(form.Controls(name).Enabled)
+          seen.Add(form.Controls(name).Enabled)
         Next
-        Assert.Equal("WINTER", CType(form.Controls("cmbContract"), GXComboBox.GComboBox).GetSelectedCode())
+        seen.Add(CType(form.Controls("cmbContract"), GXComboBox.GComboBox).GetSelectedCode())
+        CType(form.Controls("cmdCancel"), Button).PerformClick()
+        seen.Add(form.Visible)
       End Sub)
-    Assert.Equal({False, False, False, False, True}, enabled)
+    Assert.Equal(New Object() {False, False, False, False, True, "WINTER", False}, seen)
   End Sub
 
   <Fact>

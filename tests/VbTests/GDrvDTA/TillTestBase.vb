@@ -7,7 +7,7 @@ Imports ContractorServer
 ''' <summary>
 ''' Plays the till for GDrvDTA's tests: a till folder in a temp directory with the driver's own files (the saved
 ''' choices of printer 7 added to LocalIni\GDrvDTA.ini) and the sample till data of examples/Till, GB's paths set to
-''' it, and the contractor stand-in on a free loopback port, recording its bookings in the till data.
+''' it, and the contractor stand-in on a free loopback port, recording its bookings and cancellations in the till data.
 ''' </summary>
 Public MustInherit Class TillTestBase
   Implements IDisposable
@@ -93,6 +93,23 @@ Public MustInherit Class TillTestBase
     timer.Start()
     Assert.True(driver.ConfigureAndTest(allowConfig))
   End Sub
+
+  ''' <summary>Clicks the button and returns the text of the message box that it shows, which is then closed.</summary>
+  Protected Shared Function MessageOf(button As Button) As String
+    Dim text As String = Nothing
+    Dim timer As New Timer With {.Interval = 200}
+    AddHandler timer.Tick,
+      Sub()
+        timer.Stop()
+        Dim box As Form = Application.OpenForms(Application.OpenForms.Count - 1)
+        ' Mono's message box keeps its text in a private field.
+        text = CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box))
+        box.Close()
+      End Sub
+    timer.Start()
+    button.PerformClick()
+    Return text
+  End Function
 
   ''' <summary>A key of the till data or of the driver's ini file ("" if absent).</summary>
   Protected Shared Function ReadIni(file As String, section As String, key As String) As String

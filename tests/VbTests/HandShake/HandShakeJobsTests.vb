@@ -129,7 +129,7 @@ Public Class HandShakeJobsTests
     "<TicketUsed>1</TicketUsed><LastDate>2026-12-01T09:30:00</LastDate>" &
     "<Transaction TransactionId=""41"" Date=""2026-12-01T09:30:00"" Status=""0"" Validated=""1"" Releases=""2"" CurrentValue=""3"">" &
     "<Venue Name=""North"" Entry=""1"" Exit=""0"" FE=""1"" FDE=""1"" /><Area Name=""A1"" /><Gate Name=""G2"" /><Checkpoint Name=""C3"" /></Transaction>" &
-    "<Points Purchased=""10"" Used=""4"" /><Days Purchased=""5"" Used=""1"" /><Time Purchased=""120"" Used=""30"" /><InquiryError No=""7"" Text=""late"" />" &
+    "<Points Purchased=""10"" Used=""4"" /><Days Purchased=""5"" Used=""1"" /><Time Purchased=""120"" /><InquiryError No=""7"" Text=""late"" />" &
     "</Permission></Ticket></Inquiry>" &
     "<Inquiry Type=""Counter""><Counter Id=""3"" Name=""Lift"" Type=""1""><Location Id=""9"" Name=""Base"" Type=""Venue"" />" &
     "<Entries>12</Entries><Exits>4</Exits><Locked>1</Locked></Counter></Inquiry>" &
@@ -161,7 +161,8 @@ Public Class HandShakeJobsTests
     Dim transaction = permission.GetFirstTransaction()
     Assert.Equal({"North", "A1", "G2", "C3"}, {transaction.Venue.Name, transaction.Area.Name, transaction.Gate.Name, transaction.Checkpoint.Name})
     Assert.Equal(3, transaction.CurrentValue)
-    Assert.Equal({4, 5, 30, 7}, {permission.Points.Used, permission.Days.Purchased, permission.Time.Used, permission.InquiryError.No})
+    ' A Used that the answer leaves out stays unset (-1).
+    Assert.Equal({4, 5, -1, 7}, {permission.Points.Used, permission.Days.Purchased, permission.Time.Used, permission.InquiryError.No})
 
     Dim counter = data.GetCounters().Single()
     Assert.Equal({"Lift", "Base"}, {counter.Name, counter.Location.Name})

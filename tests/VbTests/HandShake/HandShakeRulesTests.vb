@@ -2,21 +2,10 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports GHandShake
 
-''' <summary>The rules that the handshake jobs rest on: what counts as an error answer, transport failures, Save and Load, the serial-number-only mode.</summary>
+''' <summary>The rules that the handshake jobs rest on (NeedToSend: see Job08): what counts as an error answer, transport failures, Save and Load, the serial-number-only mode.</summary>
 <Collection("HandShake")>
 Public Class HandShakeRulesTests
   Inherits HandShakeTestBase
-
-  <Fact>
-  Public Sub NeedToSend_OnlyWithSomethingAdded()
-    Dim request As New GRequest(1, 2)
-    Assert.False(request.NeedToSend())
-    request.AddTSProperty(GGlobal.EACHS2Action.EACHS2AInsert, "Product", "DAY", "Day ticket")
-    Assert.True(request.NeedToSend())
-    Dim counter As New GRequest(1, 2)
-    counter.AddInquiryCounter(GGlobal.EACHS2InquiryOption.EACHS2IOAll)
-    Assert.True(counter.NeedToSend())
-  End Sub
 
   <Fact>
   Public Sub UnknownTicket_ToleratedOnAnInquiry_ErrorForAWhitelistRecord()
@@ -42,6 +31,17 @@ Public Class HandShakeRulesTests
 
     Assert.Equal(GResponseView.StatusEnum.Success, again.Status)
     Assert.Equal(GGlobal.EACHS2ErrorNumber.EACHS2ENWAlreadyExistingProperty, again.HSHAnswer.Errors.Single().Number)
+  End Sub
+
+  <Fact>
+  Public Sub Socket_AnswerLongerThanTheReceiveBufferIsReadWhole()
+    Dim upids = Enumerable.Range(1, 1500).Select(Function(i) "5-7-" & i).ToArray()
+    WhitelistRequest("12-0050001234", GGlobal.EACHS2Action.EACHS2AInsert, upids).Send(SocketConfig(), 5000)
+
+    Dim found = PermissionsRequest("12-0050001234").Send(SocketConfig(), 5000)
+
+    Assert.True(found.StrResponse.Length * 2 > 65536) ' UTF-16 bytes: over twice the 32 KB receive buffer, which grows
+    Assert.Equal(upids, UpidsOf(found.HSHAnswer.GetFirstInquiry().GetFirstTicket()))
   End Sub
 
   <Fact>
@@ -77,6 +77,7 @@ Public Class HandShakeRulesTests
     Dim request = WhitelistRequest("12-0050001234", GGlobal.EACHS2Action.EACHS2AInsert, "5-7-123")
     request.AddInquiryTransactions(GGlobal.EACHS2Coding.EACHS2CNoCoding, "U1", GGlobal.EACHS2InquiryOption.EACHS2IOSuppressGate,
                                    New GBasic.GBDate(#2026-12-01 08:00:00#), New GBasic.GBDate(#2026-12-02 18:00:00#), "5-7-123")
+    request.AddInquiryPermissionsMultiDC(GGlobal.EACHS2Coding.EACHS2CNoCoding, "U3", GGlobal.EACHS2InquiryOption.EACHS2IOAll, GGlobal.EACHS2InquiryPermissionStatus.Valid)
     request.AddTSProperty(GGlobal.EACHS2Action.EACHS2AUpdate, "Product", "DAY", "Day ticket")
     Dim block As New GBlackListRecord With {.Action = GGlobal.EACHS2Action.EACHS2AInsert, .BlockingType = GGlobal.EACHS2BlockingType.EACHS2BTPermissionBlocking}
     block.SetCodingAndUTID(GGlobal.EACHS2Coding.EACHS2CNoCoding, "U2")

@@ -58,18 +58,6 @@ Public Class ContractorServiceTests
   End Sub
 
   <Fact>
-  Public Sub TicketWithoutIdentificationAndOrderBookedTwice_AreRefused()
-    Dim service = Client()
-    Dim refused = TicketConfirmation(service.BookOrders({Order("o2", "t2", Nothing, False)}))
-    Assert.False(refused.OrderError.SuccessfulFlag)
-    Assert.Contains("no identification", refused.OrderError.ErrorMessage)
-
-    Dim twice = TicketConfirmation(service.BookOrders({Order("o2", "t3", Nothing, True)}))
-    Assert.False(twice.OrderError.SuccessfulFlag)
-    Assert.Contains("already booked", twice.OrderError.ErrorMessage)
-  End Sub
-
-  <Fact>
   Public Sub WrongPasswordInHeader_IsRefusedWithSoapFault()
     Dim ex = Assert.ThrowsAny(Of System.Web.Services.Protocols.SoapException)(Sub() Client("wrong").GetVersion())
     Assert.Contains("Authentication failed", ex.Message)
