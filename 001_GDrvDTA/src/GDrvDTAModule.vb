@@ -553,9 +553,8 @@ Public Class GGDrvDTA
     If bNoError Then
       PrinterParam.Value = Printer.Param.Trim
       PrinterParam.Separate(",", URLArgs, LuhnArgs)
-      ' This is an ordinal-style string comparison, not an equality test, so the first field only
-      ' has to sort at or after "URL".
-      bNoError = URLArgs.ToUpper.Trim >= "URL"
+      ' The first field must be "URL" (any case).
+      bNoError = URLArgs.ToUpper.Trim = "URL"
     End If
 
     'Vérifie la validité de ces 2 paramétres

@@ -12,9 +12,12 @@ Public Class GDrvDTARulesTests
     Assert.Equal(Server.Url, driver.DriverParam.ContractorServiceURL.Value)
     Assert.Equal("", driver.DriverParam.Partner_Code.Value)
 
-    Dim bad As New GDrvDTA.GGDrvDTA(New GDevice.GPrinter With {.Param = "URL,," & Server.Url})
-    Assert.False(bad.Init(False, ""))
-    Assert.Equal("Invalid driver parameters", GBasic.GBGlobal.GB.Error.Message)
+    ' No user company, or a first field other than URL.
+    For Each param In {"URL,," & Server.Url, "WEB,1," & Server.Url}
+      Dim bad As New GDrvDTA.GGDrvDTA(New GDevice.GPrinter With {.Param = param})
+      Assert.False(bad.Init(False, ""))
+      Assert.Equal("Invalid driver parameters", GBasic.GBGlobal.GB.Error.Message)
+    Next
   End Sub
 
   <Fact>
