@@ -17,7 +17,9 @@ namespace ContractorServer
 {
     public partial class ContractorServiceServer : IDisposable
     {
-        public const string ServiceNamespace = "http://www.skidata.com/contractor/dtaservice/v9_1/contractorservice";
+        // The service's own XML namespace, the one its SOAP header type is declared in.
+        public static readonly string ServiceNamespace =
+            ((XmlRootAttribute)System.Attribute.GetCustomAttribute(typeof(AuthenticationHeader), typeof(XmlRootAttribute))).Namespace;
         private const string SoapNamespace = "http://schemas.xmlsoap.org/soap/envelope/";
 
         private sealed class Operation
