@@ -56,7 +56,8 @@ namespace ContractorServer
             return tickets.Values.Where(t => key != null && t.IdentificationKeys.Contains(key)).ToList();
         }
 
-        private static IEnumerable<OrderItem> Flatten(OrderItem[] orderItems)
+        /// <summary>The order items and, after each, its child order items, at any depth.</summary>
+        internal static IEnumerable<OrderItem> Flatten(OrderItem[] orderItems)
         {
             foreach (OrderItem orderItem in orderItems ?? new OrderItem[0])
             {

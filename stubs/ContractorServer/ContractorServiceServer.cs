@@ -33,7 +33,6 @@ namespace ContractorServer
         private readonly string user;
         private readonly string password;
         private HttpListener listener;
-        private Thread thread;
 
         /// <summary>A port of 0 takes a free loopback port.</summary>
         public ContractorServiceServer(int port, string user, string password)
@@ -56,8 +55,7 @@ namespace ContractorServer
             listener = new HttpListener();
             listener.Prefixes.Add(string.Format("http://127.0.0.1:{0}/", Port));
             listener.Start();
-            thread = new Thread(Listen) { IsBackground = true };
-            thread.Start();
+            new Thread(Listen) { IsBackground = true }.Start();
         }
 
         public void Stop()

@@ -1,16 +1,13 @@
 // Stand-in for the contractor web service: starts ContractorServiceServer as its own program,
-// e.g. ContractorServer.exe --port 8085 --user u --password p, and serves until Ctrl+C.
+// e.g. ContractorServer.exe --port 8085 --user u --password p [--till-data FILE], and serves until Ctrl+C.
 using System;
 using System.Collections.Generic;
 using System.Threading;
 
 namespace ContractorServer
 {
-    public static partial class Program
+    public static class Program
     {
-        /// <summary>Lets another file of this project use further --name value options before the start.</summary>
-        static partial void Configure(ContractorServiceServer server, Dictionary<string, string> options);
-
         public static int Main(string[] args)
         {
             Dictionary<string, string> options = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
@@ -21,13 +18,15 @@ namespace ContractorServer
             string port;
             string user;
             string password;
+            string tillData;
             options.TryGetValue("port", out port);
             options.TryGetValue("user", out user);
             options.TryGetValue("password", out password);
+            options.TryGetValue("till-data", out tillData);
 
             using (ContractorServiceServer server = new ContractorServiceServer(int.Parse(port ?? "0"), user, password))
             {
-                Configure(server, options);
+                if (tillData != null) TillRecorder.Attach(server, tillData);
                 server.Start();
                 Console.WriteLine(server.Url);
                 ManualResetEvent stop = new ManualResetEvent(false);

@@ -9,15 +9,6 @@ using LorvaNor;
 
 namespace ContractorServer
 {
-    public static partial class Program
-    {
-        static partial void Configure(ContractorServiceServer server, Dictionary<string, string> options)
-        {
-            string tillData;
-            if (options.TryGetValue("till-data", out tillData)) TillRecorder.Attach(server, tillData);
-        }
-    }
-
     public static class TillRecorder
     {
         public static void Attach(ContractorServiceServer server, string tillDataFile)
@@ -41,7 +32,7 @@ namespace ContractorServer
                 .Where(c => c.OrderError != null && c.OrderError.SuccessfulFlag).ToDictionary(c => c.TicketItemID);
             var data = new GBasic.GConfig();
             data.Init(tillDataFile);
-            foreach (TicketOrderItem item in Flatten(information.Order.OrderItems).OfType<TicketOrderItem>())
+            foreach (TicketOrderItem item in ContractorServiceServer.Flatten(information.Order.OrderItems).OfType<TicketOrderItem>())
             {
                 var ticketItems = (item.TicketItems ?? new TicketItem[0]).Where(t => booked.ContainsKey(t.Id)).ToList();
                 if (ticketItems.Count == 0) continue;
@@ -54,11 +45,6 @@ namespace ContractorServer
                 }
                 data.WriteSection("OrderItem " + item.Id, keys.Count, keys.ToArray(), values.ToArray());
             }
-        }
-
-        private static IEnumerable<OrderItem> Flatten(OrderItem[] items)
-        {
-            return (items ?? new OrderItem[0]).SelectMany(i => new[] { i }.Concat(Flatten(i.OrderItems)));
         }
     }
 }

@@ -13,6 +13,7 @@ namespace HandshakeServer
     public sealed class HandshakeStandIn : IDisposable
     {
         private const short MagicWord = 4098;
+        private readonly HandshakeStore _store = new HandshakeStore();
         private readonly TcpListener _listener;
         private readonly string _folder;
         private readonly Thread _folderThread;
@@ -23,7 +24,6 @@ namespace HandshakeServer
         /// <summary>Listens on 127.0.0.1:port (0: a free port, see Port) and, if folder is given, watches it.</summary>
         public HandshakeStandIn(int port, string folder)
         {
-            Store = new HandshakeStore();
             _listener = new TcpListener(IPAddress.Loopback, port);
             _listener.Start();
             Port = ((IPEndPoint)_listener.LocalEndpoint).Port;
@@ -38,7 +38,6 @@ namespace HandshakeServer
         }
 
         public int Port { get; private set; }
-        private HandshakeStore Store { get; set; }
 
         public void Dispose()
         {
@@ -80,7 +79,7 @@ namespace HandshakeServer
                         if (payload == null) return;
                         byte[] answer = command == 0
                             ? Encoding.ASCII.GetBytes("KEEPALIVE")
-                            : Encoding.Unicode.GetBytes(Store.Answer(Encoding.Unicode.GetString(payload)));
+                            : Encoding.Unicode.GetBytes(_store.Answer(Encoding.Unicode.GetString(payload)));
                         var frame = new byte[12 + answer.Length];
                         WriteInt(frame, 0, 2, MagicWord);
                         WriteInt(frame, 2, 4, id);
@@ -105,7 +104,7 @@ namespace HandshakeServer
                         string answerPath = Path.ChangeExtension(request, ".err");
                         DateTime written = File.GetLastWriteTimeUtc(request), before;
                         if (File.Exists(answerPath) || (_answered.TryGetValue(request, out before) && before == written)) continue;
-                        string answer = Store.Answer(File.ReadAllText(request));
+                        string answer = _store.Answer(File.ReadAllText(request));
                         // Written under another name first, so the client never reads a half-written answer.
                         File.WriteAllText(answerPath + ".tmp", answer, Encoding.UTF8);
                         File.Move(answerPath + ".tmp", answerPath);

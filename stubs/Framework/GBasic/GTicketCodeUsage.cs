@@ -9,7 +9,7 @@ namespace GBasic
         public GTicketCodeUsage(string companyCode, string ticketCode)
         {
             Code = ticketCode;
-            string[] v = GData.TillData.Read("TicketCodes " + companyCode, ticketCode);
+            string[] v = GData.TillData.Read(GData.TillData.Section("TicketCodes", companyCode), ticketCode);
             string[] parts = v == null ? new string[0] : v[0].Split(',');
             short usage;
             if (parts.Length == 2 && short.TryParse(parts[1], out usage))

@@ -57,11 +57,10 @@ namespace GData
         public static GItemList MakeItemList(GCompany company, bool withEmptyItem)
         {
             var list = new GItemList(false, false);
-            string[] v = TillData.Read(TillData.Section("Company", company.Code.Value), "MoreInfos");
-            foreach (string code in TillData.List(v == null ? "" : v[0]))
+            foreach (string code in TillData.ReadList(TillData.Section("Company", company.Code.Value), "MoreInfos"))
             {
-                string[] mi = TillData.Read(TillData.Section("MoreInfo", company.Code.Value, code.Trim()), "Label");
-                list.Add(new GItem(code.Trim(), company.Code.Value, mi == null ? "" : mi[0]));
+                string[] mi = TillData.Read(TillData.Section("MoreInfo", company.Code.Value, code), "Label");
+                list.Add(new GItem(code, company.Code.Value, mi == null ? "" : mi[0]));
             }
             return list;
         }

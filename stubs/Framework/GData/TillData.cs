@@ -2,6 +2,7 @@
 // read the till's data from the INI file G7Path\TillData.ini that the user writes (see examples/Till/TillData.ini),
 // with GBasic.GConfig. Sections are named "<Kind> <key parts>", e.g. [PriceGroup 1 AD].
 using System.IO;
+using System.Linq;
 using GBasic;
 using GBasic.GDeclaration;
 
@@ -37,10 +38,17 @@ namespace GData
         /// <summary>A section name: the kind, then the key parts separated by blanks.</summary>
         internal static string Section(string kind, params object[] parts) { return kind + " " + string.Join(" ", parts); }
 
-        /// <summary>A comma-separated list; "" gives none.</summary>
+        /// <summary>A comma-separated list, each item trimmed; "" gives none.</summary>
         internal static string[] List(string value)
         {
-            return value.Length == 0 ? new string[0] : value.Split(',');
+            return value.Length == 0 ? new string[0] : value.Split(',').Select(item => item.Trim()).ToArray();
+        }
+
+        /// <summary>The key's comma-separated list; none if the key is absent.</summary>
+        internal static string[] ReadList(string section, string key)
+        {
+            string[] v = Read(section, key);
+            return List(v == null ? "" : v[0]);
         }
 
         internal static bool Flag(string value) { return value == "1" || value.ToLowerInvariant() == "true"; }

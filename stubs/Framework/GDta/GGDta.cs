@@ -14,10 +14,9 @@ namespace GDta
         public static List<GPartner> GetPartners(GBString companyCode)
         {
             var partners = new List<GPartner>();
-            string[] v = GData.TillData.Read("Partners " + companyCode.Value, "List");
-            foreach (string key in GData.TillData.List(v == null ? "" : v[0]))
+            foreach (string key in GData.TillData.ReadList(GData.TillData.Section("Partners", companyCode.Value), "List"))
             {
-                string[] parts = key.Trim().Split('/');
+                string[] parts = key.Split('/');
                 var partner = new GPartner();
                 if (parts.Length == 2 && partner.Find(new GBString(parts[0]), new GBString(parts[1]))) partners.Add(partner);
             }

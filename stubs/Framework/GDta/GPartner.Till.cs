@@ -12,7 +12,7 @@ namespace GDta
     {
         public bool Find(GBString companyCode, GBString code)
         {
-            string[] v = TillData.Read(TillData.Section("Partner", companyCode.Value, code.Value), "Label", "Type", "Contracts");
+            string[] v = TillData.Read(TillData.Section("Partner", companyCode.Value, code.Value), "Label", "Type");
             GDeclaration.EPartnerType type;
             if (v == null || !Enum.TryParse(v[1], true, out type)) return false;
             CompanyCode.Value = companyCode.Value;
@@ -26,10 +26,9 @@ namespace GDta
         public List<GPartnerContract> GetContracts()
         {
             var contracts = new List<GPartnerContract>();
-            string[] v = TillData.Read(TillData.Section("Partner", CompanyCode.Value, Code.Value), "Contracts");
-            foreach (string key in TillData.List(v == null ? "" : v[0]))
+            foreach (string key in TillData.ReadList(TillData.Section("Partner", CompanyCode.Value, Code.Value), "Contracts"))
             {
-                string[] parts = key.Trim().Split('/');
+                string[] parts = key.Split('/');
                 var contract = new GPartnerContract();
                 if (parts.Length == 2 && contract.Find(CompanyCode, Code, new GBString(parts[0]), new GBString(parts[1])))
                     contracts.Add(contract);

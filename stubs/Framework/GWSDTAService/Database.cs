@@ -34,29 +34,13 @@ namespace GWSDTAService
         /// <summary>False when a counter with that key exists.</summary>
         public bool AddNewCounter(GCounter counter, bool commit)
         {
-            lock (_counters)
-            {
-                if (_counters.ContainsKey(counter.Key))
-                {
-                    return false;
-                }
-                _counters[counter.Key] = counter.CValue;
-                return true;
-            }
+            return StoreCounter(counter, false);
         }
 
         /// <summary>False when no counter with that key exists.</summary>
         public bool UpdateCounter(GCounter counter, bool commit)
         {
-            lock (_counters)
-            {
-                if (!_counters.ContainsKey(counter.Key))
-                {
-                    return false;
-                }
-                _counters[counter.Key] = counter.CValue;
-                return true;
-            }
+            return StoreCounter(counter, true);
         }
 
         /// <summary>Stores the order item, replacing the one with the same id.</summary>
@@ -91,6 +75,20 @@ namespace GWSDTAService
             return string.IsNullOrEmpty(permissionSerialNumber) ? null
                 : OrderItems.OfType<TicketOrderItem>().FirstOrDefault(o =>
                     o.TicketItems.Any(t => t.PermissionSerialNumber == permissionSerialNumber));
+        }
+
+        /// <summary>Stores the counter's value if a counter with its key exists as it must (or must not).</summary>
+        private bool StoreCounter(GCounter counter, bool mustExist)
+        {
+            lock (_counters)
+            {
+                if (_counters.ContainsKey(counter.Key) != mustExist)
+                {
+                    return false;
+                }
+                _counters[counter.Key] = counter.CValue;
+                return true;
+            }
         }
 
         private IEnumerable<TicketItem> TicketItems()

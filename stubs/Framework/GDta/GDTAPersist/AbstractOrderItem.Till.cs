@@ -3,7 +3,6 @@
 // the till's data file (GData/TillData.cs):
 //   [OrderItem <order item id>]   OrderId, TicketItems = ticket item ids,
 //                                 Reservation.<ticket item id>, IsCanceled.<ticket item id> (1/0)
-using System.Linq;
 using GData;
 
 namespace GDta.GDTAPersist
@@ -18,7 +17,7 @@ namespace GDta.GDTAPersist
             string[] v = TillData.Read(section, "OrderId", "TicketItems");
             if (v == null) return null;
             var item = new TicketOrderItem { Id = id };
-            foreach (string ticketItemId in TillData.List(v[1]).Select(t => t.Trim()))
+            foreach (string ticketItemId in TillData.List(v[1]))
             {
                 string[] t = TillData.Read(section, "Reservation." + ticketItemId, "IsCanceled." + ticketItemId);
                 item.TicketItems.Add(new TicketItem { Id = ticketItemId, ReservationNumber = t == null ? "" : t[0], IsCanceled = t != null && TillData.Flag(t[1]) });
