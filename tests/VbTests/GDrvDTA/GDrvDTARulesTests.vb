@@ -93,18 +93,24 @@ Public Class GDrvDTARulesTests
     End Using
   End Sub
 
-  <Theory>
-  <InlineData(True)>
-  <InlineData(False)>
-  Public Sub GetStatusIsReplyNOKForAWrongPasswordOrAStoppedServer(wrongPassword As Boolean)
-    If wrongPassword Then
-      Dim data As New GBasic.GConfig
-      data.Init(DataFile)
-      data.WriteSection("PartnerContract 1 HOTEL 1 WINTER", 1, {"Password"}, {"wrong"})
-    Else
-      Server.Stop()
-    End If
+  <Fact>
+  Public Sub GetStatusIsReplyNOKForAWrongPasswordOrAPartnerContractMissingFromTheTillData()
+    Dim data As New GBasic.GConfig
+    data.Init(DataFile)
+    data.WriteSection("PartnerContract 1 HOTEL 1 WINTER", 1, {"Password"}, {"wrong"})
     Assert.Equal(ERequestStatus.EReplyNOK, NewDriver().GetStatus())
+
+    ' Without the saved partner contract, the service at the probe's port is not called.
+    data.DeleteSection("PartnerContract 1 HOTEL 1 WINTER")
+    Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+    probe.Start()
+    Try
+      Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+      Assert.Equal(ERequestStatus.EReplyNOK, NewDriver("URL,1,{7},http://127.0.0.1:" & port & "/contractorservice").GetStatus())
+      Assert.False(probe.Pending())
+    Finally
+      probe.Stop()
+    End Try
   End Sub
 
   <Fact>

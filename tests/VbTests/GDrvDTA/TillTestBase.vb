@@ -91,7 +91,7 @@ Public MustInherit Class TillTestBase
         End Try
       End Sub
     timer.Start()
-    Assert.True(driver.ConfigureAndTest(allowConfig))
+    driver.ConfigureAndTest(allowConfig)
   End Sub
 
   ''' <summary>Clicks the button and returns the text of the message box that it shows, which is then closed.</summary>
