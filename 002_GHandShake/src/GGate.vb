@@ -5,7 +5,7 @@ Imports GBasic
 ''' </summary>
 Public Class GGate
 
-    Private Const NodeName = "Gate"
+    Protected Overridable ReadOnly Property NodeName As String = "Gate"
 
     Private Const AttrNameName = "Name"
 
