@@ -19,10 +19,17 @@ Public Class frmConfigureAndTest
     End Enum
 
     Private Partner As GDta.GPartner
+    ' The codes as the dialog found them; Cancel puts them back.
+    Private savedCodes As New List(Of KeyValuePair(Of GBasic.GBString, String))
 
     Private Sub frmConfigureAndTest_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
 
         Partner = Nothing
+        With driver.DriverParam
+            For Each code In {.Partner_CompanyCode, .Partner_Code, .Contract_CompanyCode, .Contract_Code, .DataCarrierInfoCompanyCode, .DataCarrierInfoCode}
+                savedCodes.Add(New KeyValuePair(Of GBasic.GBString, String)(code, code.Value))
+            Next
+        End With
         LoadMessage()
         LoadComboPartner()
         ' Both codes must be set before preselecting; And evaluates both sides.
@@ -198,7 +205,7 @@ Public Class frmConfigureAndTest
         End If
 
         ' GetData runs on every combo change, so DriverParam follows the current selections even
-        ' before OK; only cmdOK calls Save.
+        ' before OK; only cmdOK calls Save, and Cancel puts the codes back.
         valid = GetData()
         valid = valid And driver.DriverParam.IsValid()
 
@@ -243,6 +250,9 @@ Public Class frmConfigureAndTest
     End Sub
 
     Private Sub cmdCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdCancel.Click
+        For Each saved In savedCodes
+            saved.Key.Value = saved.Value
+        Next
         cmbContract.Dispose()
         cmbPartner.Dispose()
         Me.Close()

@@ -231,7 +231,7 @@ Public Class GBlackListRecord
                 If pn.Name = NodeNamePermission Then
                     Dim p As New GPermission()
                     alright = p.ConvertFromXMLNode(pn)
-                    Me.AddPermission(p)
+                    If alright Then Me.AddPermission(p)
                     If Not alright Then
                         Exit While
                     End If

@@ -6,8 +6,7 @@ Public Class GGHandShake
     Private Shared InitOK As Boolean
 
     Public Shared Function Init() As Boolean
-        ' Once set, later calls return True without reading the settings again, even if the first
-        ' GB.Init returned False.
+        ' Once a call has succeeded, later calls return True without reading the settings again.
         If InitOK Then Return True
 
 
@@ -21,7 +20,7 @@ Public Class GGHandShake
         iniConfig.ReadLong("Param", "SocketReadTimeOut", 20000, GGlobal.SocketReadTimeOut)
         iniConfig.ReadBoolean("Param", "LogSocketTime", False, GGlobal.bLogSocketTime)
 
-        InitOK = True
+        InitOK = bRet
         Init = bRet
     End Function
 End Class

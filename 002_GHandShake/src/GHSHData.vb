@@ -130,6 +130,17 @@ Public Class GHSHData
             Next
         End If
         If Proceed Then
+            For Each Counter In mcolCounters
+                nodeTemp = Counter.ConvertToXMLNode()
+                If Not nodeTemp Is Nothing Then
+                    Proceed = XMLNode.AddChild(nodeTemp)
+                End If
+                If Not Proceed Then
+                    Exit For
+                End If
+            Next
+        End If
+        If Proceed Then
             For Each Error_Renamed In mcolErrors
                 nodeTemp = Error_Renamed.ConvertToXMLNode()
                 If Not nodeTemp Is Nothing Then

@@ -109,9 +109,9 @@ Public Class GHeader
   End Function
 
   ''' <summary>
-  ''' The node must be named "Header", and Version, Issuer and Receiver must all be present. ID is
-  ''' optional, and when it is absent the current Id is kept. Fields read before a failure stay
-  ''' changed.
+  ''' The node must be named "Header", and Version and Issuer must both be present. Receiver and ID
+  ''' are optional, as ConvertToXMLNode leaves them out when empty or 0, and when absent the current
+  ''' values are kept. Fields read before a failure stay changed.
   ''' </summary>
   Public Function ConvertFromXMLNode(ByRef XMLHeader As GBasic.GBXMLNode) As Boolean
 
@@ -145,8 +145,7 @@ Public Class GHeader
     ' Receiver
     If Res Then
       CurrentNode = XMLHeader.GetChildFromName(GHeader.NodeNameReceiver)
-      Res = Not CurrentNode Is Nothing
-      If Res Then
+      If Not CurrentNode Is Nothing Then
         Me.Receiver = CurrentNode.Value
       End If
     End If

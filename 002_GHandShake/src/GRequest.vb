@@ -420,9 +420,9 @@ Public Class GRequest
 
         Dim filename As String
         ' The base name has no extension, for example "Import--12-" followed by the
-        ' yyyy-MM-dd-HH-mm-ss timestamp. Two requests with the same Id in the same second get the
-        ' same name.
-        filename = IO.Path.Combine(HS2Config.HS2Directory.Value, "Import--" & HS2TSData.Header.Id.ToString & "-" & Now().ToString("yyyy-MM-dd-HH-mm-ss"))
+        ' yyyy-MM-dd-HH-mm-ss timestamp and a new Guid, so two requests with the same Id in the same
+        ' second get their own names.
+        filename = IO.Path.Combine(HS2Config.HS2Directory.Value, "Import--" & HS2TSData.Header.Id.ToString & "-" & Now().ToString("yyyy-MM-dd-HH-mm-ss") & "-" & Guid.NewGuid().ToString("N"))
 
         ' Export vers ".g7" d'abord
         If Not rootNode.Save(filename & ".g7") Then

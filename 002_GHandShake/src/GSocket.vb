@@ -108,6 +108,7 @@ Public Class GSocket
             tcpClient.Connect(ServerName, ServerPort)
         Catch ex As Exception
             GBErr = TreatSocketError(ex, System.Reflection.MethodBase.GetCurrentMethod().Name, "Socket connection error", ServerName & " " & ServerPort.ToString())
+            tcpClient.Close()
             Return False
         End Try
         netstream = tcpClient.GetStream()

@@ -172,6 +172,12 @@ Public Class HandShakeJobsTests
     Assert.Equal(GGlobal.EACHS2ErrorNumber.EACHS2ENWAlreadyExistingProperty, data.Errors.Single().Number)
     Assert.Equal("3", data.Errors.Single().GetFirstTSProperty().Id)
     Assert.Empty(data.ErrorsOnly)
+
+    ' Written back with an empty Receiver, the answer reads again with its counters.
+    data.Header.Receiver = ""
+    Dim again As New GHSHData
+    Assert.True(again.ConvertFromXMLNode(data.ConvertToXMLNode()))
+    Assert.Equal(12, again.GetCounters().Single().Entries)
   End Sub
 
 End Class

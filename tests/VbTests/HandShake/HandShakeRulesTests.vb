@@ -63,10 +63,12 @@ Public Class HandShakeRulesTests
     Dim unwatched = Path.Combine(Folder, "unwatched")
     Directory.CreateDirectory(unwatched)
 
-    Dim timedOut = PermissionsRequest("12-0050001234").Send(FolderConfig(unwatched), 200)
+    Dim timedOut = PermissionsRequest("12-0050001234").Send(FolderConfig(unwatched), 1)
+    Dim sameSecond = PermissionsRequest("12-0050001234").Send(FolderConfig(unwatched), 1)
 
     Assert.Equal(GResponseView.StatusEnum.TransmissionError, timedOut.Status)
-    Assert.Single(Directory.GetFiles(unwatched, "Import--*.txt"))
+    Assert.Equal(GResponseView.StatusEnum.TransmissionError, sameSecond.Status)
+    Assert.Equal(2, Directory.GetFiles(unwatched, "Import--*.txt").Length)
     Dim missing = PermissionsRequest("12-0050001234").Send(FolderConfig(Path.Combine(Folder, "missing")), 200)
     Assert.Equal(GResponseView.StatusEnum.TransmissionError, missing.Status)
     Assert.NotNull(missing.GBError)
