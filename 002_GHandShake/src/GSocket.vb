@@ -108,8 +108,7 @@ Public Class GSocket
             tcpClient.Connect(ServerName, ServerPort)
         Catch ex As Exception
             GBErr = TreatSocketError(ex, System.Reflection.MethodBase.GetCurrentMethod().Name, "Socket connection error", ServerName & " " & ServerPort.ToString())
-            tcpClient.Close()
-            Return False
+            GoTo Exit_error
         End Try
         netstream = tcpClient.GetStream()
 
