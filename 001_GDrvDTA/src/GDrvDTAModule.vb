@@ -150,8 +150,7 @@ Public Class GGDrvDTA
     OrderInfos.Add(OneOrderInfo) 'Mise à jour de la liste
 
 
-    Dim TheMainOrderItem As New OrderItem
-    TheMainOrderItem = GetOrderItem(Ticket)
+    Dim TheMainOrderItem As OrderItem = GetOrderItem(Ticket)
 
     '1ere liste de OrderItems
     Dim tmpChildOrderItems As New List(Of OrderItem)
@@ -212,7 +211,7 @@ Public Class GGDrvDTA
           oneRTicketCode.DomainNumber = DataSki370Result.ACSkiCustomerType.SDDomainCode
           Dim TmpCashDesk As String
           Dim ProcCode As Int16
-          TmpCashDesk = CStr(Request.CashDeskCode.Value)
+          TmpCashDesk = Request.CashDeskCode.Value
           If (Int16.TryParse(TmpCashDesk, ProcCode)) Then
             TmpCashDesk = ProcCode.ToString
           End If
@@ -375,7 +374,7 @@ Public Class GGDrvDTA
         Return GDevice.GDeclaration.ERequestStatus.ESuccess
       Else
         ' Only the first cancellation error message is shown to the till.
-        If CancelationErrors IsNot Nothing AndAlso CancelationErrors.Length > 0 Then Request.StatusText = CType(CancelationErrors(0), ErrorInformation).ErrorMessage 'The first error messsage is displayed
+        If CancelationErrors IsNot Nothing AndAlso CancelationErrors.Length > 0 Then Request.StatusText = CancelationErrors(0).ErrorMessage 'The first error messsage is displayed
         Return GDevice.GDeclaration.ERequestStatus.EStatusInError
       End If
     Catch ex As RequestExeption
@@ -534,7 +533,7 @@ Public Class GGDrvDTA
   ''' <summary>
   ''' Accepts a server certificate only when SslPolicyErrors reports no error at all.
   ''' </summary>
-  Private Function GetResponse(ByVal sender As Object, ByVal [certificate] As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicy As SslPolicyErrors) As Boolean
+  Private Function ValidateServerCertificate(ByVal sender As Object, ByVal [certificate] As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicy As SslPolicyErrors) As Boolean
     Return sslPolicy = SslPolicyErrors.None
   End Function
   '------------------------------------------------------------------------------------------------------------------------------------------
@@ -546,35 +545,35 @@ Public Class GGDrvDTA
 
     Dim PrinterParam As New GBasic.GBString
     Dim URLArgs As String = ""
-    Dim LuhnArgs As String = ""
+    Dim RestArgs As String = ""
     Dim PrinterDTAID As Double = 0.0
 
     'Vérifie qu'il y au moins 2 paramétres (user, URL) dans le printer.param
     If bNoError Then
       PrinterParam.Value = Printer.Param.Trim
-      PrinterParam.Separate(",", URLArgs, LuhnArgs)
+      PrinterParam.Separate(",", URLArgs, RestArgs)
       ' The first field must be "URL" (any case).
       bNoError = URLArgs.ToUpper.Trim = "URL"
     End If
 
     'Vérifie la validité de ces 2 paramétres
     If bNoError Then
-      PrinterParam.Value = LuhnArgs.Trim
-      ' After this second split, URLArgs holds the field that becomes UserCompanyCode and LuhnArgs
+      PrinterParam.Value = RestArgs.Trim
+      ' After this second split, URLArgs holds the field that becomes UserCompanyCode and RestArgs
       ' the rest, which becomes the service URL (optionally prefixed by "{id},").
-      PrinterParam.Separate(",", URLArgs, LuhnArgs)
-      If LuhnArgs.IndexOf("{"c) >= 0 Then
+      PrinterParam.Separate(",", URLArgs, RestArgs)
+      If RestArgs.IndexOf("{"c) >= 0 Then
         ' Mid is 1-based and IndexOf 0-based, so "+ 2" starts just after the brace. Example:
-        ' "{12},X" gives PID "12", PrinterDTAID 12, and LuhnArgs "X". A non-numeric id is skipped
+        ' "{12},X" gives PID "12", PrinterDTAID 12, and RestArgs "X". A non-numeric id is skipped
         ' and PrinterDTAID stays 0.
-        LuhnArgs = Trim(Mid(LuhnArgs, LuhnArgs.IndexOf("{"c) + 2))
-        Dim PID As String = Trim(Mid(LuhnArgs, 1, LuhnArgs.IndexOf("}"c)))
+        RestArgs = Trim(Mid(RestArgs, RestArgs.IndexOf("{"c) + 2))
+        Dim PID As String = Trim(Mid(RestArgs, 1, RestArgs.IndexOf("}"c)))
         If IsNumeric(PID) Then
           PrinterDTAID = CDbl(PID)
         End If
-        LuhnArgs = Trim(Mid(LuhnArgs, LuhnArgs.IndexOf(","c) + 2))
+        RestArgs = Trim(Mid(RestArgs, RestArgs.IndexOf(","c) + 2))
       End If
-      bNoError = Uri.IsWellFormedUriString(LuhnArgs, UriKind.RelativeOrAbsolute) And URLArgs.Length > 0
+      bNoError = Uri.IsWellFormedUriString(RestArgs, UriKind.RelativeOrAbsolute) And URLArgs.Length > 0
     End If
 
     If Not bNoError Then
@@ -587,12 +586,12 @@ Public Class GGDrvDTA
 
     ' ServicePointManager is process-wide, so this callback applies to every HTTPS call made in
     ' this AppDomain, not only the contractor service.
-    ServicePointManager.ServerCertificateValidationCallback = AddressOf GetResponse
+    ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
 
     With DriverParam
 
       .UserCompanyCode.Value = URLArgs
-      .ContractorServiceURL.Value = LuhnArgs
+      .ContractorServiceURL.Value = RestArgs
       .PrinterId = PrinterDTAID
 
       ' Load runs after the values from Printer.Param are set on DriverParam.

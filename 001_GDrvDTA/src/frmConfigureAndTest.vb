@@ -76,7 +76,6 @@ Public Class frmConfigureAndTest
         End If
 
         Dim partnerContractList As List(Of GDta.GPartnerContract)
-        partnerContractList = New List(Of GDta.GPartnerContract)
         partnerContractList = Partner.GetContracts()
 
         Dim ItemList As New GBasic.GItemList(False, False)
@@ -100,13 +99,13 @@ Public Class frmConfigureAndTest
     End Sub
 
     Private Sub LoadMessage()
-        Text = GGlobal.MMessage.FindMessage(0, ELabel.ETitle) & " " & driver.Printer.LocalPrinterCode.ToString
+        Text = GGlobal.MMessage.FindMessage(GGlobal.EDrvDTADomain.EfrmConfigureAndTest, ELabel.ETitle) & " " & driver.Printer.LocalPrinterCode.ToString
         cmdOK.Text = GGlobal.GUIGUIGlobal_definst.GU.Translator.GetGlobalMessage(GUI.GDeclaration.EGGUIDglobalMessages.EcmdOK)
         cmdCancel.Text = GGlobal.GUIGUIGlobal_definst.GU.Translator.GetGlobalMessage(GUI.GDeclaration.EGGUIDglobalMessages.EcmdCancel)
-        cmdGetStatus.Text = GGlobal.MMessage.FindMessage(0, ELabel.EcmdGetStatus)
-        lblPartner.Text = GGlobal.MMessage.FindMessage(0, ELabel.ElblPartner)
-        lblContract.Text = GGlobal.MMessage.FindMessage(0, ELabel.ElblContract)
-        lblMICard.Text = GGlobal.MMessage.FindMessage(0, ELabel.ElblMICard)
+        cmdGetStatus.Text = GGlobal.MMessage.FindMessage(GGlobal.EDrvDTADomain.EfrmConfigureAndTest, ELabel.EcmdGetStatus)
+        lblPartner.Text = GGlobal.MMessage.FindMessage(GGlobal.EDrvDTADomain.EfrmConfigureAndTest, ELabel.ElblPartner)
+        lblContract.Text = GGlobal.MMessage.FindMessage(GGlobal.EDrvDTADomain.EfrmConfigureAndTest, ELabel.ElblContract)
+        lblMICard.Text = GGlobal.MMessage.FindMessage(GGlobal.EDrvDTADomain.EfrmConfigureAndTest, ELabel.ElblMICard)
     End Sub
 
     Private Sub LoadComboMI()
@@ -234,11 +233,11 @@ Public Class frmConfigureAndTest
         Cursor = Cursors.Default
 
         If status = True Then
-            MsgBox(GGlobal.MMessage.FindMessage(0, ELabel.EMsgStatusOK), MsgBoxStyle.Information + MsgBoxStyle.OkOnly, GGlobal.MMessage.FindMessage(0, ELabel.ETitle))
+            MsgBox(GGlobal.MMessage.FindMessage(GGlobal.EDrvDTADomain.EfrmConfigureAndTest, ELabel.EMsgStatusOK), MsgBoxStyle.Information + MsgBoxStyle.OkOnly, GGlobal.MMessage.FindMessage(GGlobal.EDrvDTADomain.EfrmConfigureAndTest, ELabel.ETitle))
             Exit Sub
         End If
 
-        MsgBox(GGlobal.MMessage.FindMessage(0, ELabel.EMsgStatusNOK), MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, GGlobal.MMessage.FindMessage(0, ELabel.ETitle))
+        MsgBox(GGlobal.MMessage.FindMessage(GGlobal.EDrvDTADomain.EfrmConfigureAndTest, ELabel.EMsgStatusNOK), MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, GGlobal.MMessage.FindMessage(GGlobal.EDrvDTADomain.EfrmConfigureAndTest, ELabel.ETitle))
     End Sub
 
     Private Sub cmbContract_Change(ByVal Sender As Object, ByVal e As System.EventArgs) Handles cmbContract.Change
