@@ -248,7 +248,7 @@ Public Class GError
     End Function
 
     ' This will convert XML Node to Error.
-    Function ConvertFromXMLNode(ByRef XMLHSHData As GBXMLNode) As Boolean
+    Function ConvertFromXMLNode(ByRef XMLError As GBXMLNode) As Boolean
         Dim Successful As Boolean
         Dim nodeTemp As GBXMLNode
         Dim nodeChild As GBXMLNode
@@ -258,13 +258,13 @@ Public Class GError
 
         ' Returns False for Nothing, a node with another name, a missing or unknown Type letter,
         ' or a missing Number.
-        Successful = Not XMLHSHData Is Nothing
+        Successful = Not XMLError Is Nothing
 
         If Successful Then
-            Successful = XMLHSHData.Name = NodeName
+            Successful = XMLError.Name = NodeName
         End If
         If Successful Then
-            nodeTemp = XMLHSHData.GetAttribute(AttrNameType)
+            nodeTemp = XMLError.GetAttribute(AttrNameType)
             Successful = Not nodeTemp Is Nothing
             If Successful Then
                 Select Case nodeTemp.Value
@@ -280,7 +280,7 @@ Public Class GError
             End If
         End If
         If Successful Then
-            nodeChild = XMLHSHData.GetChildFromName(NodeNameNumber)
+            nodeChild = XMLError.GetChildFromName(NodeNameNumber)
             Successful = Not nodeChild Is Nothing
             If Successful Then
                 ' CInt raises an exception on text that is not numeric, rather than returning
@@ -289,7 +289,7 @@ Public Class GError
             End If
         End If
         If Successful Then
-            nodeChild = XMLHSHData.GetChildFromName(NodeNameDescription)
+            nodeChild = XMLError.GetChildFromName(NodeNameDescription)
             ' Description is optional; without it the current text stays.
             If Not nodeChild Is Nothing Then
                 Description = nodeChild.Value
@@ -298,7 +298,7 @@ Public Class GError
         ' Each list is filled by its own pass over all children, and items are appended, so
         ' reading into an object that already holds items adds to them.
         If Successful Then
-            nodeChild = XMLHSHData.GetFirstChild()
+            nodeChild = XMLError.GetFirstChild()
             While Not nodeChild Is Nothing
                 If nodeChild.Name = NodeNameTSProperty Then
                     TSProperty = New GTSProperty
@@ -311,12 +311,12 @@ Public Class GError
                     End If
                     AddTSProperty(TSProperty)
                 End If
-                nodeChild = XMLHSHData.GetNextChild()
+                nodeChild = XMLError.GetNextChild()
             End While
         End If
 
         If Successful Then
-            nodeChild = XMLHSHData.GetFirstChild()
+            nodeChild = XMLError.GetFirstChild()
             While Not nodeChild Is Nothing
                 If nodeChild.Name = NodeNameWhitelistRecord Then
                     WhitelistRecord = New GWhiteListRecord
@@ -326,12 +326,12 @@ Public Class GError
                     End If
                     AddWhitelistRecord(WhitelistRecord)
                 End If
-                nodeChild = XMLHSHData.GetNextChild()
+                nodeChild = XMLError.GetNextChild()
             End While
         End If
 
         If Successful Then
-            nodeChild = XMLHSHData.GetFirstChild()
+            nodeChild = XMLError.GetFirstChild()
             While Not nodeChild Is Nothing
                 If nodeChild.Name = NodeNameBlacklistRecord Then
                     BlacklistRecord = New GBlackListRecord
@@ -341,7 +341,7 @@ Public Class GError
                     End If
                     AddBlacklistRecord(BlacklistRecord)
                 End If
-                nodeChild = XMLHSHData.GetNextChild()
+                nodeChild = XMLError.GetNextChild()
             End While
         End If
 

@@ -334,7 +334,7 @@ Public Class GGlobal
     ''' "0050001234". Larger values widen the result, and negatives keep their sign.
     ''' </summary>
     Public Shared Function MakeSerialNumberBarCode(CashDeskID As Integer, TicketNumber As Integer) As String
-        Return CStr(CashDeskID.ToString("000") & TicketNumber.ToString("0000000"))
+        Return CashDeskID.ToString("000") & TicketNumber.ToString("0000000")
     End Function
 
     ''' <summary>
@@ -392,8 +392,7 @@ Public Class GGlobal
             Return responseErr
         End If
         
-        Dim response = New GResponseView(GResponseView.StatusEnum.Success)
-        Return response
+        Return New GResponseView(GResponseView.StatusEnum.Success)
     End Function
 
 End Class

@@ -522,7 +522,7 @@ Public Class GInquiry
         If Ok Then
             InquiryNode = XMLInquiry.GetFirstChild()
             Do While InquiryNode IsNot Nothing
-                If InquiryNode.Name = "Counter" Then
+                If InquiryNode.Name = NodeNameCounter Then
                     Counter = New GCounter
                     If Counter.ConvertFromXMLNode(InquiryNode) Then
                         AddCounter(Counter)

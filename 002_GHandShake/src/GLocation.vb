@@ -66,7 +66,7 @@ Public Class GLocation
 
             AttributeNode = New GBasic.GBXMLNode
             AttributeNode.Name = NodeNameName
-            AttributeNode.Value = CStr(Name)
+            AttributeNode.Value = Name
 
             Ok = Location.AddAttribute(AttributeNode)
         End If

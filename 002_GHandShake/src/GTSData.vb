@@ -93,7 +93,7 @@ Public Class GTSData
 	Public Function GetFirstTSProperty() As GTSProperty
 		CurrentTSProperty = 0
 		If CurrentTSProperty < GetNumberOfTSProperty() Then
-			Return CType(mcolTSPropertys(CurrentTSProperty), GTSProperty)
+			Return mcolTSPropertys(CurrentTSProperty)
 		Else
 			Return Nothing
 		End If
@@ -108,7 +108,7 @@ Public Class GTSData
 		' by all callers, so nested walks over the same list disturb each other.
 		CurrentTSProperty += 1
 		If CurrentTSProperty < GetNumberOfTSProperty() Then
-			Return CType(mcolTSPropertys(CurrentTSProperty), GTSProperty)
+			Return mcolTSPropertys(CurrentTSProperty)
 		Else
 			Return Nothing
 		End If
@@ -133,7 +133,7 @@ Public Class GTSData
 	Public Function GetFirstWhitelistRecord() As GWhiteListRecord
 		CurrentWhitelistRecord = 0
 		If CurrentWhitelistRecord < GetNumberOfWhitelistRecord() Then
-			Return CType(mcolWhitelistRecords(CurrentWhitelistRecord), GWhiteListRecord)
+			Return mcolWhitelistRecords(CurrentWhitelistRecord)
 		Else
 			Return Nothing
 		End If
@@ -146,7 +146,7 @@ Public Class GTSData
 		' Same cursor rule as GetNextTSProperty: without GetFirst the first record is skipped.
 		CurrentWhitelistRecord += 1
 		If CurrentWhitelistRecord < GetNumberOfWhitelistRecord() Then
-			Return CType(mcolWhitelistRecords(CurrentWhitelistRecord), GWhiteListRecord)
+			Return mcolWhitelistRecords(CurrentWhitelistRecord)
 		Else
 			Return Nothing
 		End If
@@ -182,7 +182,7 @@ Public Class GTSData
     Public Function GetFirstBlacklistRecord() As GBlackListRecord
 		CurrentBlacklistRecord = 0
 		If CurrentBlacklistRecord < GetNumberOfBlacklistRecord() Then
-			Return CType(mcolBlacklistRecords(CurrentBlacklistRecord), GBlackListRecord)
+			Return mcolBlacklistRecords(CurrentBlacklistRecord)
 		Else
 			Return Nothing
 		End If
@@ -201,7 +201,7 @@ Public Class GTSData
 		' Same cursor rule as GetNextTSProperty: without GetFirst the first record is skipped.
 		CurrentBlacklistRecord += 1
 		If CurrentBlacklistRecord < GetNumberOfBlacklistRecord() Then
-			Return CType(mcolBlacklistRecords(CurrentBlacklistRecord), GBlackListRecord)
+			Return mcolBlacklistRecords(CurrentBlacklistRecord)
 		Else
 			Return Nothing
 		End If
@@ -238,7 +238,7 @@ Public Class GTSData
     Public Function GetFirstInquiry() As GInquiry
 		CurrentInquiry = 0
 		If CurrentInquiry < GetNumberOfInquiry() Then
-			Return CType(mcolInquirys(CurrentInquiry), GInquiry)
+			Return mcolInquirys(CurrentInquiry)
 		Else
 			Return Nothing
 		End If
@@ -257,7 +257,7 @@ Public Class GTSData
 		' Same cursor rule as GetNextTSProperty: without GetFirst the first record is skipped.
 		CurrentInquiry += 1
 		If CurrentInquiry < GetNumberOfInquiry() Then
-			Return CType(mcolInquirys(CurrentInquiry), GInquiry)
+			Return mcolInquirys(CurrentInquiry)
 		Else
 			Return Nothing
 		End If

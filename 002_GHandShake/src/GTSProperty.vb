@@ -254,7 +254,7 @@ Public Class GTSProperty
         CurrentTSProperty = 0
 
         If CurrentTSProperty < GetNumberOfTSPorperty() Then
-			Return CType(mcolTSProperty(CurrentTSProperty), GTSProperty)
+			Return mcolTSProperty(CurrentTSProperty)
         End If
 
         Return Nothing
@@ -269,7 +269,7 @@ Public Class GTSProperty
         CurrentTSProperty += 1
 
         If CurrentTSProperty < GetNumberOfTSPorperty() Then
-			Return CType(mcolTSProperty(CurrentTSProperty), GTSProperty)
+			Return mcolTSProperty(CurrentTSProperty)
         End If
 
         Return Nothing
@@ -329,7 +329,7 @@ Public Class GTSProperty
 
 		' A zero Action writes no Action child. Any other value outside Insert, Delete and Update
 		' fails the whole node, since Continue turns False.
-		If [Continue] AndAlso Action <> 0 Then
+		If [Continue] AndAlso Action <> EACHS2Action.EACHS2ANone Then
 
 			CXMLNode = New GBXMLNode()
 			CXMLNode.Name = NodeNameAction

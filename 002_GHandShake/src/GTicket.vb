@@ -155,7 +155,7 @@ Public Class GTicket
     ''' </summary>
     Public Function ConvertFromXMLNode(ByRef XMLTicket As GBXMLNode) As Boolean
         Dim b As Boolean
-        Dim xNodeTicket As GBXMLNode
+        Dim xAttributeBlocked As GBXMLNode
         Dim xNodeParam As GBXMLNode
 
         b = (Not XMLTicket Is Nothing)
@@ -165,12 +165,12 @@ Public Class GTicket
         If b Then
             ' Compared case-insensitively; a missing attribute, or any value other than yes or no,
             ' gives Unknown.
-            xNodeTicket = XMLTicket.GetAttribute(AttrNameBlocked)
-            If xNodeTicket Is Nothing Then
+            xAttributeBlocked = XMLTicket.GetAttribute(AttrNameBlocked)
+            If xAttributeBlocked Is Nothing Then
                 mvarDataCarrierStatus = DataCarrierStatusEnum.Unknown
-            ElseIf String.Equals(xNodeTicket.Value, "Yes", StringComparison.InvariantCultureIgnoreCase) Then
+            ElseIf String.Equals(xAttributeBlocked.Value, "Yes", StringComparison.InvariantCultureIgnoreCase) Then
                 mvarDataCarrierStatus = DataCarrierStatusEnum.Blocked
-            ElseIf String.Equals(xNodeTicket.Value, "No", StringComparison.InvariantCultureIgnoreCase) Then
+            ElseIf String.Equals(xAttributeBlocked.Value, "No", StringComparison.InvariantCultureIgnoreCase) Then
                 mvarDataCarrierStatus = DataCarrierStatusEnum.NotBlocked
             Else
                 mvarDataCarrierStatus = DataCarrierStatusEnum.Unknown
