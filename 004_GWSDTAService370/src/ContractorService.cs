@@ -421,16 +421,15 @@ namespace GWSDTAService370
             }
 
 
-            var wScDesk = this.Proxy.GetWebCashDesk(this.Session.Catalog.PartnerCompanyCode, domain, cashdeskID);
+            var webCashDesk = this.Proxy.GetWebCashDesk(this.Session.Catalog.PartnerCompanyCode, domain, cashdeskID);
 
-            if (wScDesk == null)
+            if (webCashDesk == null)
             {
                 this.Session.Logger.Trace(LogLevel.Warning, $"No seller found (domain={domain})");
                 return null;
             }
 
-            Seller seller = new Seller(wScDesk.TicketSellerId, wScDesk.TicketSellerName, wScDesk.PointOfSaleName);
-            return seller;
+            return new Seller(webCashDesk.TicketSellerId, webCashDesk.TicketSellerName, webCashDesk.PointOfSaleName);
         }
 
         /// <summary>
@@ -800,16 +799,16 @@ namespace GWSDTAService370
             LorvaNor.ContractorService webReference = CreateWebReference(webCashDesk);
 
             var acPermissionSerialNumbers = new List<string>();
-            foreach (string permissionSeriuanlNumber in permissionSerialNumbers)
+            foreach (string permissionSerialNumber in permissionSerialNumbers)
             {
-                string acPermissionSerialNumber = Session.Database.RetrieveACPermissionSerialNumber(permissionSeriuanlNumber);
+                string acPermissionSerialNumber = Session.Database.RetrieveACPermissionSerialNumber(permissionSerialNumber);
                 if (!string.IsNullOrEmpty(acPermissionSerialNumber))
                 {
                     acPermissionSerialNumbers.Add(acPermissionSerialNumber);
                 }
                 else
                 {
-                    acPermissionSerialNumbers.Add(permissionSeriuanlNumber);
+                    acPermissionSerialNumbers.Add(permissionSerialNumber);
                 }
             }
 

@@ -16,7 +16,7 @@ namespace GWSDTAServiceNAC
     /// </summary>
     public class ContractorService : GWSDTAService.ContractorService
     {
-        public ContractorService(Session session, IApplicationProxy a)
+        public ContractorService(Session session, IApplicationProxy proxy)
             : base(session)
         {
         }
