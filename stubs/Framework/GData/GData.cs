@@ -14,7 +14,7 @@ namespace GData
     {
         private static readonly GGData Shared = new GGData();
 
-        /// <summary>One object for the whole program, whichever GlobalX instance names it.</summary>
+        /// <summary>One object for the whole program, whichever GDGlobal instance names it.</summary>
         public GGData GD { get { return Shared; } }
     }
 

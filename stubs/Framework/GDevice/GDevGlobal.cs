@@ -5,7 +5,7 @@ namespace GDevice
     {
         private static readonly GDeviceGlobal Shared = new GDeviceGlobal();
 
-        /// <summary>One object for the whole program, whichever GlobalX instance names it.</summary>
+        /// <summary>One object for the whole program, whichever GDevGlobal instance names it.</summary>
         public GDeviceGlobal GDev { get { return Shared; } }
     }
 

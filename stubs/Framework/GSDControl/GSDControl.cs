@@ -15,7 +15,7 @@ namespace GSDControl
     {
         private static readonly GGSDControl Shared = new GGSDControl();
 
-        /// <summary>One object for the whole program, whichever GlobalX instance names it.</summary>
+        /// <summary>One object for the whole program, whichever GSDGlobal instance names it.</summary>
         public GGSDControl GGSDC { get { return Shared; } }
     }
 

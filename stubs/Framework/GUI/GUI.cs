@@ -20,7 +20,7 @@ namespace GUI
     {
         private static readonly GGUI Shared = new GGUI();
 
-        /// <summary>One object for the whole program, whichever GlobalX instance names it.</summary>
+        /// <summary>One object for the whole program, whichever GUIGlobal instance names it.</summary>
         public GGUI GU { get { return Shared; } }
     }
 

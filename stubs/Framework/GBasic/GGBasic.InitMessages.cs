@@ -1,5 +1,4 @@
-// Stand-in for the framework's GBasic.GGBasic.MessageForInit and its EInitMessages (the start-up error texts),
-// and for GBasic.GBBoolean, the Boolean value wrapper of the till's records.
+// Stand-in for the framework's GBasic.GGBasic.MessageForInit and its EInitMessages (the start-up error texts).
 namespace GBasic
 {
     public partial class GGBasic
@@ -14,10 +13,5 @@ namespace GBasic
         {
             return message == EInitMessages.EError ? "Error while reading" : "Could not load the message file of";
         }
-    }
-
-    public partial class GBBoolean
-    {
-        public bool Value { get; set; }
     }
 }
