@@ -9,7 +9,7 @@ using ConsumptionIdentifier = GDta.GDTAPersist.ConsumptionIdentifier;
 
 namespace CsTests
 {
-    /// <summary>Jobs 15-19: the 370 adapter as the DTA service calls it, against the contractor stand-in.</summary>
+    /// <summary>The 370 adapter as the DTA service calls it, against the contractor stand-in.</summary>
     public class Gws370Tests
     {
         private const string Serial = "2026-0-05-000101";
@@ -18,9 +18,9 @@ namespace CsTests
         [Fact]
         public void BookTicketOrderItems_ConfirmsTheTicketItemsFromTheContractor()
         {
-            using (var s = new Stage370())
+            using (var s = new Gws370Fixture())
             {
-                var item = Stage370.Item("1", "NORTH", Serial, "4711");
+                var item = Gws370Fixture.Item("1", "NORTH", Serial, "4711");
                 s.Book(item);
 
                 Assert.True(item.TicketItems[0].Confirmation.SuccessfulFlag);
@@ -34,9 +34,9 @@ namespace CsTests
         [Fact]
         public void CancelTicketOrderItem_CancelsAtTheContractorOnce()
         {
-            using (var s = new Stage370())
+            using (var s = new Gws370Fixture())
             {
-                var item = Stage370.Item("1", "NORTH", Serial, "4711");
+                var item = Gws370Fixture.Item("1", "NORTH", Serial, "4711");
                 s.Book(item);
 
                 Assert.Empty(s.Service.CancelTicketOrderItem("R-2", item));
@@ -48,9 +48,9 @@ namespace CsTests
         [Fact]
         public void BlockAndUnblock_IdentificationsAndPermissions()
         {
-            using (var s = new Stage370())
+            using (var s = new Gws370Fixture())
             {
-                var item = Stage370.Item("1", "NORTH", Serial, "4711");
+                var item = Gws370Fixture.Item("1", "NORTH", Serial, "4711");
                 s.Book(item);
                 var consumption = new List<ConsumptionIdentifier> { new ConsumptionIdentifier { TicketItemId = "T1", PermissionSerialNumber = Serial } };
                 Func<PermissionStatusEnum> status = () => s.Service.CheckIdentifiersConsumptionStatus("R", consumption).Single().Status;
@@ -59,9 +59,9 @@ namespace CsTests
                 Assert.Equal(PermissionStatusEnum.Blocked, status());
                 Assert.Empty(s.Service.UnblockPermissions("R-3", new[] { Serial }));
                 Assert.Equal(PermissionStatusEnum.CurrentlyValid, status());
-                Assert.Empty(s.Service.BlockIdentifications("R-4", new[] { new BlockIdentificationCallItem { Identification = Stage370.Barcode("4711") } }));
+                Assert.Empty(s.Service.BlockIdentifications("R-4", new[] { new BlockIdentificationCallItem { Identification = Gws370Fixture.Barcode("4711") } }));
                 Assert.Equal(PermissionStatusEnum.Blocked, status());
-                Assert.Empty(s.Service.UnblockIdentifications("R-5", new Identification[] { Stage370.Barcode("4711") }));
+                Assert.Empty(s.Service.UnblockIdentifications("R-5", new Identification[] { Gws370Fixture.Barcode("4711") }));
                 Assert.Equal(PermissionStatusEnum.CurrentlyValid, status());
             }
         }
@@ -69,11 +69,11 @@ namespace CsTests
         [Fact]
         public void CheckOnlineStatusAndConsumptionStatus()
         {
-            using (var s = new Stage370())
+            using (var s = new Gws370Fixture())
             {
                 Assert.True(s.Service.CheckOnlineStatus("R-1").Single().IsOnline);
 
-                s.Book(Stage370.Item("1", "NORTH", Serial, "4711"));
+                s.Book(Gws370Fixture.Item("1", "NORTH", Serial, "4711"));
                 var items = s.Service.CheckIdentifiersConsumptionStatus("R-2", new List<ConsumptionIdentifier>
                 {
                     new ConsumptionIdentifier { TicketItemId = "T1", PermissionSerialNumber = Serial },
@@ -86,27 +86,27 @@ namespace CsTests
         [Fact]
         public void GetPermissionAndGetPermissions_TakeTheValidityCategoryFromThePublishedTicket()
         {
-            using (var s = new Stage370())
+            using (var s = new Gws370Fixture())
             {
-                s.Book(Stage370.Item("1", "NORTH", Serial, "4711"));
+                s.Book(Gws370Fixture.Item("1", "NORTH", Serial, "4711"));
 
                 var permission = s.Service.GetPermission("R-2", Serial);
                 Assert.Equal(ACSerial, permission.SerialNumber);
                 Assert.Equal("1DAY", permission.ValidityCategoryId);
-                Assert.Equal("1DAY", s.Service.GetPermissions("R-3", Stage370.Barcode("4711"), DateTime.MinValue, false, DateTime.MinValue, false, true).Single().ValidityCategoryId);
+                Assert.Equal("1DAY", s.Service.GetPermissions("R-3", Gws370Fixture.Barcode("4711"), DateTime.MinValue, false, DateTime.MinValue, false, true).Single().ValidityCategoryId);
                 Assert.Null(s.Service.GetPermission("R-4", "2026-0-05-000999"));
             }
         }
 
-        // --- the rules the jobs rest on ---
+        // --- the rules the operations rest on ---
 
         [Fact]
         public void OrderItemsOfTwoDomainsAreBookedAsTwoOrders()
         {
-            using (var s = new Stage370())
+            using (var s = new Gws370Fixture())
             {
-                var north = Stage370.Item("1", "NORTH", Serial, "4711");
-                var south = Stage370.Item("2", "SOUTH", "2026-0-05-000102", "4712");
+                var north = Gws370Fixture.Item("1", "NORTH", Serial, "4711");
+                var south = Gws370Fixture.Item("2", "SOUTH", "2026-0-05-000102", "4712");
                 s.Book(north, south);
 
                 Assert.Equal(new[] { "WEB1-C1-11-O-100", "WEB1-C1-12-O-100" }, s.Booked.Select(o => o.Order.Id).OrderBy(id => id));
@@ -118,12 +118,12 @@ namespace CsTests
         [Fact]
         public void UnknownUncontrolledOrInvalidPublishedTicketsAreSettledLocally()
         {
-            using (var s = new Stage370())
+            using (var s = new Gws370Fixture())
             {
-                var unknown = Stage370.Item("1", "NOPE", Serial, "4711");
-                var parking = Stage370.Item("2", "PARKING", Serial, "4712");
-                var broken = Stage370.Item("3", "BROKEN", Serial, "4713");
-                var noIdentification = Stage370.Item("4", "NORTH", Serial);
+                var unknown = Gws370Fixture.Item("1", "NOPE", Serial, "4711");
+                var parking = Gws370Fixture.Item("2", "PARKING", Serial, "4712");
+                var broken = Gws370Fixture.Item("3", "BROKEN", Serial, "4713");
+                var noIdentification = Gws370Fixture.Item("4", "NORTH", Serial);
                 s.Book(unknown, parking, broken, noIdentification);
 
                 Assert.Empty(s.Booked);
@@ -141,9 +141,9 @@ namespace CsTests
         [Fact]
         public void BookingSendsTheDataCarrierAndMovesOnlyTheContractorsBinaryAttributes()
         {
-            using (var s = new Stage370())
+            using (var s = new Gws370Fixture())
             {
-                var item = Stage370.Item("1", "NORTH", Serial);
+                var item = Gws370Fixture.Item("1", "NORTH", Serial);
                 var ticketItem = item.TicketItems[0];
                 ticketItem.IsBookingWithoutIdentification = false;
                 ticketItem.Identification = new GDta.GDTAPersist.DataCarrierDescriptor { ChipId = 12, SerialNumber = 3456, LuhnNumber = 7 };
@@ -165,16 +165,16 @@ namespace CsTests
         [Fact]
         public void WebPartnerWhoseCashDeskDoesNotMatchThePermissionIsRejectedUnderGroupPublishing()
         {
-            using (var s = new Stage370(EPartnerType.Web, "07"))
+            using (var s = new Gws370Fixture(EPartnerType.Web, "07"))
             {
-                var ex = Assert.Throws<Exception>(() => s.Book(Stage370.Item("1", "NORTH", Serial, "4711")));
+                var ex = Assert.Throws<Exception>(() => s.Book(Gws370Fixture.Item("1", "NORTH", Serial, "4711")));
 
                 Assert.Equal("Permission cashdesk (05) does not match partner cashdesk (07)", ex.Message);
                 Assert.Empty(s.Booked);
                 Assert.Contains(s.Flow.Entries, e => e.Contains("to vendor") && e.Contains("does not match"));
 
                 s.Session.Catalog.PublishType = EPublishType.None;
-                s.Book(Stage370.Item("2", "NORTH", Serial, "4711"));
+                s.Book(Gws370Fixture.Item("2", "NORTH", Serial, "4711"));
                 Assert.Equal("Desk 11-07", s.Booked.Single().Seller.TicketSellerName);
             }
         }
@@ -184,10 +184,10 @@ namespace CsTests
         [InlineData(EPartnerType.Customer, "Desk 12-05")]
         public void ResellerTakesTheSellerOfTheCashDeskItBooksAt(EPartnerType partnerType, string seller)
         {
-            using (var s = new Stage370(partnerType, ""))
+            using (var s = new Gws370Fixture(partnerType, ""))
             {
                 // the call's first permission names desk 05, the second domain's names desk 06
-                s.Book(Stage370.Item("1", "NORTH", Serial, "4711"), Stage370.Item("2", "SOUTH", "2026-0-06-000102", "4712"));
+                s.Book(Gws370Fixture.Item("1", "NORTH", Serial, "4711"), Gws370Fixture.Item("2", "SOUTH", "2026-0-06-000102", "4712"));
 
                 Assert.Equal(seller, s.Booked.Single(o => o.Order.Id.Contains("-12-")).Seller.TicketSellerName);
             }
@@ -196,9 +196,9 @@ namespace CsTests
         [Fact]
         public void PermissionSerialNumbersAreRewrittenAndMappedBack()
         {
-            using (var s = new Stage370())
+            using (var s = new Gws370Fixture())
             {
-                var item = Stage370.Item("1", "NORTH", Serial, "4711");
+                var item = Gws370Fixture.Item("1", "NORTH", Serial, "4711");
                 s.Book(item);
                 Assert.Equal(ACSerial, s.Booked.Single().Order.EnumerateTickets().Single().PermissionSerialNumber);
                 Assert.Equal(ACSerial, item.TicketItems[0].ACPermissionSerialNumber);
@@ -218,7 +218,7 @@ namespace CsTests
         [Fact]
         public void MissingWebCashDeskIsNotFound()
         {
-            using (var s = new Stage370(EPartnerType.Web, "09"))
+            using (var s = new Gws370Fixture(EPartnerType.Web, "09"))
             {
                 var ex = Assert.Throws<Exception>(() => s.Service.UnblockPermissions("R-1", new[] { Serial }));
                 Assert.StartsWith("WebCashDesk not found", ex.Message);
@@ -234,10 +234,10 @@ namespace CsTests
         [Fact]
         public void GetPermissionsDropsWhatItCannotTranslate()
         {
-            using (var s = new Stage370())
+            using (var s = new Gws370Fixture())
             {
-                s.Book(Stage370.Item("1", "NORTH", Serial, "4711"), Stage370.Item("2", "NORTH", "2026-0-05-000102", "4711"));
-                Func<Permission[]> get = () => s.Service.GetPermissions("R", Stage370.Barcode("4711"), DateTime.MinValue, false, DateTime.MinValue, false, false);
+                s.Book(Gws370Fixture.Item("1", "NORTH", Serial, "4711"), Gws370Fixture.Item("2", "NORTH", "2026-0-05-000102", "4711"));
+                Func<Permission[]> get = () => s.Service.GetPermissions("R", Gws370Fixture.Barcode("4711"), DateTime.MinValue, false, DateTime.MinValue, false, false);
                 Assert.Equal(2, get().Length);
 
                 s.Session.Database.OrderItems.RemoveAll(o => o.Id == "2");

@@ -12,7 +12,7 @@ using TicketOrderItem = GDta.GDTAPersist.TicketOrderItem;
 
 namespace CsTests
 {
-    /// <summary>Jobs 20-22: the HS2 and NAC application components and the NAC adapter.</summary>
+    /// <summary>The HS2 and NAC application components and the NAC adapter.</summary>
     public class Hs2NacTests
     {
         private static Database DatabaseWithPartners()

@@ -1,12 +1,12 @@
 Imports System.Windows.Forms
 Imports GDevice.GDeclaration
 
-''' <summary>Jobs 1-6: GGDrvDTA as the till calls it, against the contractor stand-in.</summary>
+''' <summary>GGDrvDTA as the till calls it, against the contractor stand-in.</summary>
 Public Class GDrvDTAJobsTests
   Inherits TillTestBase
 
   <Fact>
-  Public Sub Job1_InitCopiesTheIniIntoTheSeasonParsesParamAndLoadsThePrinterSection()
+  Public Sub InitCopiesTheIniIntoTheSeasonParsesParamAndLoadsThePrinterSection()
     Dim driver = NewDriver()
     Assert.True(File.Exists(SeasonIni))
     Assert.Equal(7.0, driver.DriverParam.PrinterId)
@@ -20,12 +20,12 @@ Public Class GDrvDTAJobsTests
   End Sub
 
   <Fact>
-  Public Sub Job2_GetStatusProbesTheServiceWithThePartnerContractsCredentials()
+  Public Sub GetStatusProbesTheServiceWithThePartnerContractsCredentials()
     Assert.Equal(ERequestStatus.ESuccess, NewDriver().GetStatus())
   End Sub
 
   <Fact>
-  Public Sub Job3_EditBooksTheMainAndTheLinkedTicketOnOneDataCarrier()
+  Public Sub EditBooksTheMainAndTheLinkedTicketOnOneDataCarrier()
     Dim request = Sale()
     Assert.Equal(ERequestStatus.ESuccess, ReadyDriver().Edit(request, ""))
     Assert.Equal(1, request.NumberOfPrinted)
@@ -39,7 +39,7 @@ Public Class GDrvDTAJobsTests
   End Sub
 
   <Fact>
-  Public Sub Job4_CancelCancelsTheTicketItemOfTheOrderItem()
+  Public Sub CancelCancelsTheTicketItemOfTheOrderItem()
     Dim driver = ReadyDriver()
     Dim sold = Sale()
     driver.Edit(sold, "")
@@ -49,7 +49,7 @@ Public Class GDrvDTAJobsTests
   End Sub
 
   <Fact>
-  Public Sub Job5_TheDialogShowsTheSavedChoicesListsWhatTheDataHoldsGetsStatusAndSavesWithOK()
+  Public Sub TheDialogShowsTheSavedChoicesListsWhatTheDataHoldsGetsStatusAndSavesWithOK()
     Dim seen As New List(Of String)
     Configure(NewDriver(), True,
       Sub(form)
@@ -66,7 +66,7 @@ Public Class GDrvDTAJobsTests
   End Sub
 
   <Fact>
-  Public Sub Job6_DeleteConfigRemovesThePrinterSection()
+  Public Sub DeleteConfigRemovesThePrinterSection()
     NewDriver().DeleteConfig()
     Assert.Equal("", ReadIni(SeasonIni, "Printer7", "Partner_Code"))
     Assert.Equal("GDrvDTA.msg", ReadIni(SeasonIni, "Database", "Message"))

@@ -1,12 +1,12 @@
 Imports GHandShake
 
-''' <summary>Jobs 7 to 13 of 002_GHandShake, as a host calls them, against the handshake stand-in.</summary>
+''' <summary>002_GHandShake as a host calls it, against the handshake stand-in.</summary>
 <Collection("HandShake")>
 Public Class HandShakeJobsTests
   Inherits HandShakeTestBase
 
   <Fact>
-  Public Sub Job07_InitReadsTheParamSectionUnderGLocalPath()
+  Public Sub InitReadsTheParamSectionUnderGLocalPath()
     Dim localPath = GBasic.GBGlobal.GB.GLocalPath
     Try
       Directory.CreateDirectory(Path.Combine(Folder, "LocalIni"))
@@ -28,7 +28,7 @@ Public Class HandShakeJobsTests
   End Sub
 
   <Fact>
-  Public Sub Job08_EveryAddMethodMakesTheRequestToSend()
+  Public Sub EveryAddMethodMakesTheRequestToSend()
     Dim request As New GRequest(1, 2)
     Assert.False(request.NeedToSend())
 
@@ -57,7 +57,7 @@ Public Class HandShakeJobsTests
   End Sub
 
   <Fact>
-  Public Sub Job09_SocketStoresAWhitelistRecordAndFindsItsPermissions()
+  Public Sub SocketStoresAWhitelistRecordAndFindsItsPermissions()
     Dim stored = WhitelistRequest("12-0050001234", GGlobal.EACHS2Action.EACHS2AInsert, "5-7-123", "5-7-124").Send(SocketConfig(), 5000)
     Assert.Equal(GResponseView.StatusEnum.Success, stored.Status)
     Assert.Contains("<UTID>12-0050001234-4</UTID>", stored.StrSend)
@@ -81,7 +81,7 @@ Public Class HandShakeJobsTests
   End Sub
 
   <Fact>
-  Public Sub Job10_FolderExchangesFilesAndDeletesThem()
+  Public Sub FolderExchangesFilesAndDeletesThem()
     Dim stored = WhitelistRequest("12-0050001234", GGlobal.EACHS2Action.EACHS2AInsert, "5-7-123").Send(FolderConfig(), 5000)
     Assert.Equal(GResponseView.StatusEnum.Success, stored.Status)
 
@@ -97,7 +97,7 @@ Public Class HandShakeJobsTests
   End Sub
 
   <Fact>
-  Public Sub Job11_IsAliveAndTestProbeTheServer()
+  Public Sub IsAliveAndTestProbeTheServer()
     Assert.Equal(GResponseView.StatusEnum.Success, GGlobal.IsAlive("127.0.0.1", Server.Port).Status)
 #Disable Warning BC40000
     Dim tested = GRequest.Test(SocketConfig())
@@ -107,7 +107,7 @@ Public Class HandShakeJobsTests
   End Sub
 
   <Fact>
-  Public Sub Job12_CodingsAndUTIDsCarryChipTypeAndLuhnKey()
+  Public Sub CodingsAndUTIDsCarryChipTypeAndLuhnKey()
     Assert.Equal(GGlobal.EACHS2Coding.EACHS2CBarCodeInvisibleInterleaved2Of5, GGlobal.MakeCoding("12-0050001234"))
     Assert.Equal(GGlobal.EACHS2Coding.KeycardIsoCombiLegic, GGlobal.MakeCoding(GDevice.GDeclaration.EChipType.GCHIP_DESFireEv2_SingleLayer))
     Assert.Equal(GGlobal.EACHS2Coding.EACHS2CNoCoding, GGlobal.MakeCoding("x-1"))
@@ -137,7 +137,7 @@ Public Class HandShakeJobsTests
     "</HSHData>"
 
   <Fact>
-  Public Sub Job13_AnAnswerIsReadWithEverythingItHolds()
+  Public Sub AnAnswerIsReadWithEverythingItHolds()
     Dim node As New GBasic.GBXMLNode
     Assert.True(node.ConvertFromXMLString(Answer))
     Dim data As New GHSHData

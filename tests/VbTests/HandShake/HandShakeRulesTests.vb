@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports GHandShake
 
-''' <summary>The rules that the handshake jobs rest on (NeedToSend: see Job08): what counts as an error answer, transport failures, Save and Load, the serial-number-only mode.</summary>
+''' <summary>The rules that the handshake jobs rest on (NeedToSend: see EveryAddMethodMakesTheRequestToSend): what counts as an error answer, transport failures, Save and Load, the serial-number-only mode.</summary>
 <Collection("HandShake")>
 Public Class HandShakeRulesTests
   Inherits HandShakeTestBase

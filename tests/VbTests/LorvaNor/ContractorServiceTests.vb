@@ -2,7 +2,7 @@ Imports ContractorServer
 Imports LorvaNor
 
 ''' <summary>
-''' Job 14: LorvaNor.ContractorService, the SOAP client, against the contractor service stand-in on a free loopback port.
+''' LorvaNor.ContractorService, the SOAP client, against the contractor service stand-in on a free loopback port.
 ''' </summary>
 Public Class ContractorServiceTests
 

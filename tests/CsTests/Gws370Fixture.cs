@@ -17,7 +17,7 @@ namespace CsTests
     /// (or the one given) and a catalog whose published tickets are NORTH (domain 11), SOUTH (domain
     /// 12), PARKING (not controlled) and BROKEN (no consumer).
     /// </summary>
-    internal sealed class Stage370 : IDisposable
+    internal sealed class Gws370Fixture : IDisposable
     {
         public readonly ContractorServiceServer Server = new ContractorServiceServer(0, "dta", "secret");
         public readonly List<OrderInformation> Booked = new List<OrderInformation>();
@@ -27,7 +27,7 @@ namespace CsTests
         public readonly Flow Flow = new Flow();
         public readonly GWSDTAService370.ContractorService Service;
 
-        public Stage370(EPartnerType partnerType = EPartnerType.Web, string cashDesk = "05")
+        public Gws370Fixture(EPartnerType partnerType = EPartnerType.Web, string cashDesk = "05")
         {
             Server.Booked += (order, confirmation) => Booked.Add(order);
             Server.Start();
